@@ -1,0 +1,1428 @@
+Imports System.Text
+Imports System.Runtime.InteropServices
+
+''' <summary>
+''' Sample form: it loads the engines on Load, lists the voices in ComboBox1, and drives speak,
+''' pause/resume, stop and export for the selected voice. Word progress comes back as window
+''' messages handled in WndProc.
+''' </summary>
+Public Class Form1
+
+    ' Maximum number of NeoSpeech voices defined
+    ' by current SDK version.
+    Public Const NEOSPEECH_NUM_VOICES As Integer = 12
+    ' Number of engine initializations
+    Public Const NUM_ENGINE_INITIALIZATIONS As Integer = 16
+
+    ''' <summary>
+    ''' The LANG_ values are Windows primary language IDs. Several share one value: CHINESE and
+    ''' CHINESE_SIMPLIFIED are 4; BOSNIAN, CROATIAN and SERBIAN are 0x1A; FARSI and PERSIAN are
+    ''' 0x29; LOWER_SORBIAN and UPPER_SORBIAN are 0x2E. Such languages differ only in their
+    ''' sublanguage.
+    ''' </summary>
+    Public Const LANG_NEUTRAL As Integer = &H0
+    Public Const LANG_INVARIANT As Integer = &H7F
+    Public Const LANG_AFRIKAANS As Integer = &H36 ' 54
+    Public Const LANG_ALBANIAN As Integer = &H1C ' 28
+    Public Const LANG_ALSATIAN As Integer = &H84 ' 132
+    Public Const LANG_AMHARIC As Integer = &H5E ' 94
+    Public Const LANG_ARABIC As Integer = &H1 ' 1
+    Public Const LANG_ARMENIAN As Integer = &H2B ' 43
+    Public Const LANG_ASSAMESE As Integer = &H4D ' 77
+    Public Const LANG_AZERI As Integer = &H2C ' 44
+    Public Const LANG_BASHKIR As Integer = &H6D ' 109
+    Public Const LANG_BASQUE As Integer = &H2D ' 45
+    Public Const LANG_BELARUSIAN As Integer = &H23 ' 35
+    Public Const LANG_BENGALI As Integer = &H45 ' 69
+    Public Const LANG_BRETON As Integer = &H7E ' 126
+    Public Const LANG_BOSNIAN As Integer = &H1A '26'
+    ''' <summary>
+    ''' This is a full language ID rather than a primary ID. Under the Windows layout (sublanguage
+    ''' &lt;&lt; 10 | primary), 0x781A splits into sublanguage 0x1E over primary 0x1A.
+    ''' </summary>
+    Public Const LANG_BOSNIAN_NEUTRAL As Integer = &H781A ' 30746
+    Public Const LANG_BULGARIAN As Integer = &H2 ' 2
+    Public Const LANG_CATALAN As Integer = &H3 ' 3
+    Public Const LANG_CHINESE As Integer = &H4 ' 4
+    Public Const LANG_CHINESE_SIMPLIFIED As Integer = &H4 ' 4
+    ''' <summary>
+    ''' 0x7C04 = 0x1F &lt;&lt; 10 | 0x04, so its primary part equals LANG_CHINESE_SIMPLIFIED.
+    ''' </summary>
+    Public Const LANG_CHINESE_TRADITIONAL As Integer = &H7C04 ' 31748
+    Public Const LANG_CORSICAN As Integer = &H83 ' 131
+    Public Const LANG_CROATIAN As Integer = &H1A ' 26
+    Public Const LANG_CZECH As Integer = &H5 ' 5
+    Public Const LANG_DANISH As Integer = &H6 ' 6
+    Public Const LANG_DARI As Integer = &H8C ' 140
+    Public Const LANG_DIVEHI As Integer = &H65 ' 101
+    Public Const LANG_DUTCH As Integer = &H13 ' 19
+    Public Const LANG_ENGLISH As Integer = &H9 ' 9
+    Public Const LANG_ESTONIAN As Integer = &H25 ' 37
+    Public Const LANG_FAEROESE As Integer = &H38 ' 56
+    Public Const LANG_FARSI As Integer = &H29 ' 41
+    Public Const LANG_FILIPINO As Integer = &H64 ' 100
+    Public Const LANG_FINNISH As Integer = &HB ' 11
+    Public Const LANG_FRENCH As Integer = &HC ' 12
+    Public Const LANG_FRISIAN As Integer = &H62 ' 98
+    Public Const LANG_GALICIAN As Integer = &H56 ' 86
+    Public Const LANG_GEORGIAN As Integer = &H37 ' 55
+    Public Const LANG_GERMAN As Integer = &H7 ' 7
+    Public Const LANG_GREEK As Integer = &H8 ' 8
+    Public Const LANG_GREENLANDIC As Integer = &H6F ' 111
+    Public Const LANG_GUJARATI As Integer = &H47 ' 71
+    Public Const LANG_HAUSA As Integer = &H68 ' 104
+    Public Const LANG_HEBREW As Integer = &HD ' 13
+    Public Const LANG_HINDI As Integer = &H39 ' 57
+    Public Const LANG_HUNGARIAN As Integer = &HE ' 14
+    Public Const LANG_ICELANDIC As Integer = &HF ' 15
+    Public Const LANG_IGBO As Integer = &H70 ' 112
+    Public Const LANG_INDONESIAN As Integer = &H21 ' 33
+    Public Const LANG_INUKTITUT As Integer = &H5D ' 93
+    Public Const LANG_IRISH As Integer = &H3C ' 60
+    Public Const LANG_ITALIAN As Integer = &H10 ' 16
+    Public Const LANG_JAPANESE As Integer = &H11 ' 17
+    Public Const LANG_KANNADA As Integer = &H4B ' 75
+    Public Const LANG_KASHMIRI As Integer = &H60 ' 96
+    Public Const LANG_KAZAK As Integer = &H3F ' 63
+    Public Const LANG_KHMER As Integer = &H53 ' 83
+    Public Const LANG_KICHE As Integer = &H86 ' 134
+    Public Const LANG_KINYARWANDA As Integer = &H87 ' 135
+    Public Const LANG_KONKANI As Integer = &H57 ' 87
+    Public Const LANG_KOREAN As Integer = &H12 ' 18
+    Public Const LANG_KYRGYZ As Integer = &H40 ' 64
+    Public Const LANG_LAO As Integer = &H54 ' 84
+    Public Const LANG_LATVIAN As Integer = &H26 ' 38
+    Public Const LANG_LITHUANIAN As Integer = &H27 ' 39
+    Public Const LANG_LOWER_SORBIAN As Integer = &H2E ' 46
+    Public Const LANG_LUXEMBOURGISH As Integer = &H6E ' 110
+    Public Const LANG_MACEDONIAN As Integer = &H2F ' 47
+    Public Const LANG_MALAY As Integer = &H3E ' 62
+    Public Const LANG_MALAYALAM As Integer = &H4C ' 76
+    Public Const LANG_MALTESE As Integer = &H3A ' 58
+    Public Const LANG_MANIPURI As Integer = &H58 ' 88
+    Public Const LANG_MAORI As Integer = &H81 ' 129
+    Public Const LANG_MAPUDUNGUN As Integer = &H7A ' 122
+    Public Const LANG_MARATHI As Integer = &H4E ' 78
+    Public Const LANG_MOHAWK As Integer = &H7C ' 124
+    Public Const LANG_MONGOLIAN As Integer = &H50 ' 80
+    Public Const LANG_NEPALI As Integer = &H61 ' 97
+    Public Const LANG_NORWEGIAN As Integer = &H14 ' 20
+    Public Const LANG_OCCITAN As Integer = &H82 ' 130
+    Public Const LANG_ORIYA As Integer = &H48 ' 72
+    Public Const LANG_PASHTO As Integer = &H63 ' 99
+    Public Const LANG_PERSIAN As Integer = &H29 ' 41
+    Public Const LANG_POLISH As Integer = &H15 ' 21
+    Public Const LANG_PORTUGUESE As Integer = &H16 ' 22
+    Public Const LANG_PUNJABI As Integer = &H46 ' 70
+    Public Const LANG_QUECHUA As Integer = &H6B ' 107
+    Public Const LANG_ROMANIAN As Integer = &H18 ' 24
+    Public Const LANG_ROMANSH As Integer = &H17 ' 23
+    Public Const LANG_RUSSIAN As Integer = &H19 ' 25
+    Public Const LANG_SAMI As Integer = &H3B ' 59
+    Public Const LANG_SANSKRIT As Integer = &H4F ' 79
+    Public Const LANG_SERBIAN As Integer = &H1A ' 26
+    ''' <summary>
+    ''' 0x7C1A = 0x1F &lt;&lt; 10 | 0x1A: the same primary as LANG_SERBIAN, with a different
+    ''' sublanguage from LANG_BOSNIAN_NEUTRAL.
+    ''' </summary>
+    Public Const LANG_SERBIAN_NEUTRAL As Integer = &H7C1A ' 31770
+    Public Const LANG_SINDHI As Integer = &H59 ' 89
+    Public Const LANG_SINHALESE As Integer = &H5B ' 91
+    Public Const LANG_SLOVAK As Integer = &H1B ' 27
+    Public Const LANG_SLOVENIAN As Integer = &H24 ' 36
+    Public Const LANG_SOTHO As Integer = &H6C ' 108
+    Public Const LANG_SPANISH As Integer = &HA ' 10
+    Public Const LANG_SWAHILI As Integer = &H41 ' 65
+    Public Const LANG_SWEDISH As Integer = &H1D ' 29
+    Public Const LANG_SYRIAC As Integer = &H5A ' 90
+    Public Const LANG_TAJIK As Integer = &H28 ' 40
+    Public Const LANG_TAMAZIGHT As Integer = &H5F ' 95
+    Public Const LANG_TAMIL As Integer = &H49 ' 73
+    Public Const LANG_TATAR As Integer = &H44 ' 68
+    Public Const LANG_TELUGU As Integer = &H4A ' 74
+    Public Const LANG_THAI As Integer = &H1E ' 30
+    Public Const LANG_TIBETAN As Integer = &H51 ' 81
+    Public Const LANG_TIGRIGNA As Integer = &H73 ' 115
+    Public Const LANG_TSWANA As Integer = &H32 ' 50
+    Public Const LANG_TURKISH As Integer = &H1F ' 31
+    Public Const LANG_TURKMEN As Integer = &H42 ' 66
+    Public Const LANG_UIGHUR As Integer = &H80 ' 128
+    Public Const LANG_UKRAINIAN As Integer = &H22 ' 34
+    Public Const LANG_UPPER_SORBIAN As Integer = &H2E ' 46
+    Public Const LANG_URDU As Integer = &H20 ' 32
+    Public Const LANG_UZBEK As Integer = &H43 ' 67
+    Public Const LANG_VIETNAMESE As Integer = &H2A ' 42
+    Public Const LANG_WELSH As Integer = &H52 ' 82
+    Public Const LANG_WOLOF As Integer = &H88 ' 136
+    Public Const LANG_XHOSA As Integer = &H34 ' 52
+    Public Const LANG_YAKUT As Integer = &H85 ' 133
+    Public Const LANG_YI As Integer = &H78 ' 120
+    Public Const LANG_YORUBA As Integer = &H6A ' 106
+    Public Const LANG_ZULU As Integer = &H35 ' 53
+
+    ''' <summary>
+    ''' SUBLANG values mean something only next to a primary language: 0x1 is US under ENGLISH but
+    ''' Saudi Arabia under ARABIC. The first six are language-independent.
+    ''' </summary>
+    Public Const SUBLANG_NEUTRAL As Integer = &H0
+    Public Const SUBLANG_DEFAULT As Integer = &H1
+    Public Const SUBLANG_SYS_DEFAULT As Integer = &H2
+    Public Const SUBLANG_CUSTOM_DEFAULT As Integer = &H3
+    Public Const SUBLANG_CUSTOM_UNSPECIFIED As Integer = &H4
+    Public Const SUBLANG_UI_CUSTOM_DEFAULT As Integer = &H5
+    Public Const SUBLANG_AFRIKAANS_SOUTH_AFRICA As Integer = &H1
+    Public Const SUBLANG_ALBANIAN_ALBANIA As Integer = &H1
+    Public Const SUBLANG_ALSATIAN_FRANCE As Integer = &H1
+    Public Const SUBLANG_AMHARIC_ETHIOPIA As Integer = &H1
+    Public Const SUBLANG_ARABIC_SAUDI_ARABIA As Integer = &H1
+    Public Const SUBLANG_ARABIC_IRAQ As Integer = &H2
+    Public Const SUBLANG_ARABIC_EGYPT As Integer = &H3
+    Public Const SUBLANG_ARABIC_LIBYA As Integer = &H4
+    Public Const SUBLANG_ARABIC_ALGERIA As Integer = &H5
+    Public Const SUBLANG_ARABIC_MOROCCO As Integer = &H6
+    Public Const SUBLANG_ARABIC_TUNISIA As Integer = &H7
+    Public Const SUBLANG_ARABIC_OMAN As Integer = &H8
+    Public Const SUBLANG_ARABIC_YEMEN As Integer = &H9
+    Public Const SUBLANG_ARABIC_SYRIA As Integer = &HA
+    Public Const SUBLANG_ARABIC_JORDAN As Integer = &HB
+    Public Const SUBLANG_ARABIC_LEBANON As Integer = &HC
+    Public Const SUBLANG_ARABIC_KUWAIT As Integer = &HD
+    Public Const SUBLANG_ARABIC_UAE As Integer = &HE
+    Public Const SUBLANG_ARABIC_BAHRAIN As Integer = &HF
+    Public Const SUBLANG_ARABIC_QATAR As Integer = &H10
+    Public Const SUBLANG_ARMENIAN_ARMENIA As Integer = &H1
+    Public Const SUBLANG_ASSAMESE_INDIA As Integer = &H1
+    Public Const SUBLANG_AZERI_LATIN As Integer = &H1
+    Public Const SUBLANG_AZERI_CYRILLIC As Integer = &H2
+    Public Const SUBLANG_BASHKIR_RUSSIA As Integer = &H1
+    Public Const SUBLANG_BASQUE_BASQUE As Integer = &H1
+    Public Const SUBLANG_BELARUSIAN_BELARUS As Integer = &H1
+    Public Const SUBLANG_BENGALI_INDIA As Integer = &H1
+    Public Const SUBLANG_BENGALI_BANGLADESH As Integer = &H2
+    Public Const SUBLANG_BOSNIAN_BOSNIA_HERZEGOVINA_LATIN As Integer = &H5
+    Public Const SUBLANG_BOSNIAN_BOSNIA_HERZEGOVINA_CYRILLIC As Integer = &H8
+    Public Const SUBLANG_BRETON_FRANCE As Integer = &H1
+    Public Const SUBLANG_BULGARIAN_BULGARIA As Integer = &H1
+    Public Const SUBLANG_CATALAN_CATALAN As Integer = &H1
+    Public Const SUBLANG_CHINESE_TRADITIONAL As Integer = &H1
+    Public Const SUBLANG_CHINESE_SIMPLIFIED As Integer = &H2
+    Public Const SUBLANG_CHINESE_HONGKONG As Integer = &H3
+    Public Const SUBLANG_CHINESE_SINGAPORE As Integer = &H4
+    Public Const SUBLANG_CHINESE_MACAU As Integer = &H5
+    Public Const SUBLANG_CORSICAN_FRANCE As Integer = &H1
+    Public Const SUBLANG_CZECH_CZECH_REPUBLIC As Integer = &H1
+    Public Const SUBLANG_CROATIAN_CROATIA As Integer = &H1
+    Public Const SUBLANG_CROATIAN_BOSNIA_HERZEGOVINA_LATIN As Integer = &H4
+    Public Const SUBLANG_DANISH_DENMARK As Integer = &H1
+    Public Const SUBLANG_DARI_AFGHANISTAN As Integer = &H1
+    Public Const SUBLANG_DIVEHI_MALDIVES As Integer = &H1
+    Public Const SUBLANG_DUTCH As Integer = &H1
+    Public Const SUBLANG_DUTCH_BELGIAN As Integer = &H2
+    Public Const SUBLANG_ENGLISH_US As Integer = &H1
+    Public Const SUBLANG_ENGLISH_UK As Integer = &H2
+    Public Const SUBLANG_ENGLISH_AUS As Integer = &H3
+    Public Const SUBLANG_ENGLISH_CAN As Integer = &H4
+    Public Const SUBLANG_ENGLISH_NZ As Integer = &H5
+    Public Const SUBLANG_ENGLISH_EIRE As Integer = &H6
+    Public Const SUBLANG_ENGLISH_SOUTH_AFRICA As Integer = &H7
+    Public Const SUBLANG_ENGLISH_JAMAICA As Integer = &H8
+    Public Const SUBLANG_ENGLISH_CARIBBEAN As Integer = &H9
+    Public Const SUBLANG_ENGLISH_BELIZE As Integer = &HA
+    Public Const SUBLANG_ENGLISH_TRINIDAD As Integer = &HB
+    Public Const SUBLANG_ENGLISH_ZIMBABWE As Integer = &HC
+    Public Const SUBLANG_ENGLISH_PHILIPPINES As Integer = &HD
+    Public Const SUBLANG_ENGLISH_INDIA As Integer = &H10
+    Public Const SUBLANG_ENGLISH_MALAYSIA As Integer = &H11
+    Public Const SUBLANG_ENGLISH_SINGAPORE As Integer = &H12
+    Public Const SUBLANG_ESTONIAN_ESTONIA As Integer = &H1
+    Public Const SUBLANG_FAEROESE_FAROE_ISLANDS As Integer = &H1
+    Public Const SUBLANG_FILIPINO_PHILIPPINES As Integer = &H1
+    Public Const SUBLANG_FINNISH_FINLAND As Integer = &H1
+    Public Const SUBLANG_FRENCH As Integer = &H1
+    Public Const SUBLANG_FRENCH_BELGIAN As Integer = &H2
+    Public Const SUBLANG_FRENCH_CANADIAN As Integer = &H3
+    Public Const SUBLANG_FRENCH_SWISS As Integer = &H4
+    Public Const SUBLANG_FRENCH_LUXEMBOURG As Integer = &H5
+    Public Const SUBLANG_FRENCH_MONACO As Integer = &H6
+    Public Const SUBLANG_FRISIAN_NETHERLANDS As Integer = &H1
+    Public Const SUBLANG_GALICIAN_GALICIAN As Integer = &H1
+    Public Const SUBLANG_GEORGIAN_GEORGIA As Integer = &H1
+    Public Const SUBLANG_GERMAN As Integer = &H1
+    Public Const SUBLANG_GERMAN_SWISS As Integer = &H2
+    Public Const SUBLANG_GERMAN_AUSTRIAN As Integer = &H3
+    Public Const SUBLANG_GERMAN_LUXEMBOURG As Integer = &H4
+    Public Const SUBLANG_GERMAN_LIECHTENSTEIN As Integer = &H5
+    Public Const SUBLANG_GREEK_GREECE As Integer = &H1
+    Public Const SUBLANG_GREENLANDIC_GREENLAND As Integer = &H1
+    Public Const SUBLANG_GUJARATI_INDIA As Integer = &H1
+    Public Const SUBLANG_HAUSA_NIGERIA_LATIN As Integer = &H1
+    Public Const SUBLANG_HEBREW_ISRAEL As Integer = &H1
+    Public Const SUBLANG_HINDI_INDIA As Integer = &H1
+    Public Const SUBLANG_HUNGARIAN_HUNGARY As Integer = &H1
+    Public Const SUBLANG_ICELANDIC_ICELAND As Integer = &H1
+    Public Const SUBLANG_IGBO_NIGERIA As Integer = &H1
+    Public Const SUBLANG_INDONESIAN_INDONESIA As Integer = &H1
+    Public Const SUBLANG_INUKTITUT_CANADA As Integer = &H1
+    Public Const SUBLANG_INUKTITUT_CANADA_LATIN As Integer = &H2
+    Public Const SUBLANG_IRISH_IRELAND As Integer = &H2
+    Public Const SUBLANG_ITALIAN As Integer = &H1
+    Public Const SUBLANG_ITALIAN_SWISS As Integer = &H2
+    Public Const SUBLANG_JAPANESE_JAPAN As Integer = &H1
+    Public Const SUBLANG_KANNADA_INDIA As Integer = &H1
+    ''' <summary>
+    ''' KASHMIRI_SASIA and KASHMIRI_INDIA are both 2, so this pair cannot be told apart by value.
+    ''' </summary>
+    Public Const SUBLANG_KASHMIRI_SASIA As Integer = &H2
+    Public Const SUBLANG_KASHMIRI_INDIA As Integer = &H2
+    Public Const SUBLANG_KAZAK_KAZAKHSTAN As Integer = &H1
+    Public Const SUBLANG_KHMER_CAMBODIA As Integer = &H1
+    Public Const SUBLANG_KICHE_GUATEMALA As Integer = &H1
+    Public Const SUBLANG_KINYARWANDA_RWANDA As Integer = &H1
+    Public Const SUBLANG_KONKANI_INDIA As Integer = &H1
+    Public Const SUBLANG_KOREAN As Integer = &H1
+    Public Const SUBLANG_KYRGYZ_KYRGYZSTAN As Integer = &H1
+    Public Const SUBLANG_LAO_LAO As Integer = &H1
+    Public Const SUBLANG_LATVIAN_LATVIA As Integer = &H1
+    Public Const SUBLANG_LITHUANIAN As Integer = &H1
+    Public Const SUBLANG_LOWER_SORBIAN_GERMANY As Integer = &H2
+    Public Const SUBLANG_LUXEMBOURGISH_LUXEMBOURG As Integer = &H1
+    Public Const SUBLANG_MACEDONIAN_MACEDONIA As Integer = &H1
+    Public Const SUBLANG_MALAY_MALAYSIA As Integer = &H1
+    Public Const SUBLANG_MALAY_BRUNEI_DARUSSALAM As Integer = &H2
+    Public Const SUBLANG_MALAYALAM_INDIA As Integer = &H1
+    Public Const SUBLANG_MALTESE_MALTA As Integer = &H1
+    Public Const SUBLANG_MAORI_NEW_ZEALAND As Integer = &H1
+    Public Const SUBLANG_MAPUDUNGUN_CHILE As Integer = &H1
+    Public Const SUBLANG_MARATHI_INDIA As Integer = &H1
+    Public Const SUBLANG_MOHAWK_MOHAWK As Integer = &H1
+    Public Const SUBLANG_MONGOLIAN_CYRILLIC_MONGOLIA As Integer = &H1
+    Public Const SUBLANG_MONGOLIAN_PRC As Integer = &H2
+    Public Const SUBLANG_NEPALI_INDIA As Integer = &H2
+    Public Const SUBLANG_NEPALI_NEPAL As Integer = &H1
+    Public Const SUBLANG_NORWEGIAN_BOKMAL As Integer = &H1
+    Public Const SUBLANG_NORWEGIAN_NYNORSK As Integer = &H2
+    Public Const SUBLANG_OCCITAN_FRANCE As Integer = &H1
+    Public Const SUBLANG_ORIYA_INDIA As Integer = &H1
+    Public Const SUBLANG_PASHTO_AFGHANISTAN As Integer = &H1
+    Public Const SUBLANG_PERSIAN_IRAN As Integer = &H1
+    Public Const SUBLANG_POLISH_POLAND As Integer = &H1
+    ''' <summary>
+    ''' Here the plain member is 2 and BRAZILIAN is 1, unlike most languages, where the plain member
+    ''' is 1.
+    ''' </summary>
+    Public Const SUBLANG_PORTUGUESE As Integer = &H2
+    Public Const SUBLANG_PORTUGUESE_BRAZILIAN As Integer = &H1
+    Public Const SUBLANG_PUNJABI_INDIA As Integer = &H1
+    Public Const SUBLANG_QUECHUA_BOLIVIA As Integer = &H1
+    Public Const SUBLANG_QUECHUA_ECUADOR As Integer = &H2
+    Public Const SUBLANG_QUECHUA_PERU As Integer = &H3
+    Public Const SUBLANG_ROMANIAN_ROMANIA As Integer = &H1
+    Public Const SUBLANG_ROMANSH_SWITZERLAND As Integer = &H1
+    Public Const SUBLANG_RUSSIAN_RUSSIA As Integer = &H1
+    Public Const SUBLANG_SAMI_NORTHERN_NORWAY As Integer = &H1
+    Public Const SUBLANG_SAMI_NORTHERN_SWEDEN As Integer = &H2
+    Public Const SUBLANG_SAMI_NORTHERN_FINLAND As Integer = &H3
+    Public Const SUBLANG_SAMI_LULE_NORWAY As Integer = &H4
+    Public Const SUBLANG_SAMI_LULE_SWEDEN As Integer = &H5
+    Public Const SUBLANG_SAMI_SOUTHERN_NORWAY As Integer = &H6
+    Public Const SUBLANG_SAMI_SOUTHERN_SWEDEN As Integer = &H7
+    Public Const SUBLANG_SAMI_SKOLT_FINLAND As Integer = &H8
+    Public Const SUBLANG_SAMI_INARI_FINLAND As Integer = &H9
+    Public Const SUBLANG_SANSKRIT_INDIA As Integer = &H1
+    Public Const SUBLANG_SERBIAN_BOSNIA_HERZEGOVINA_LATIN As Integer = &H6
+    Public Const SUBLANG_SERBIAN_BOSNIA_HERZEGOVINA_CYRILLIC As Integer = &H7
+    Public Const SUBLANG_SERBIAN_CROATIA As Integer = &H1
+    Public Const SUBLANG_SERBIAN_LATIN As Integer = &H2
+    Public Const SUBLANG_SERBIAN_CYRILLIC As Integer = &H3
+    Public Const SUBLANG_SINDHI_INDIA As Integer = &H1
+    ''' <summary>
+    ''' SINDHI_PAKISTAN and SINDHI_AFGHANISTAN are both 2, so this pair cannot be told apart by
+    ''' value.
+    ''' </summary>
+    Public Const SUBLANG_SINDHI_PAKISTAN As Integer = &H2
+    Public Const SUBLANG_SINDHI_AFGHANISTAN As Integer = &H2
+    Public Const SUBLANG_SINHALESE_SRI_LANKA As Integer = &H1
+    Public Const SUBLANG_SOTHO_NORTHERN_SOUTH_AFRICA As Integer = &H1
+    Public Const SUBLANG_SLOVAK_SLOVAKIA As Integer = &H1
+    Public Const SUBLANG_SLOVENIAN_SLOVENIA As Integer = &H1
+    Public Const SUBLANG_SPANISH As Integer = &H1
+    Public Const SUBLANG_SPANISH_MEXICAN As Integer = &H2
+    Public Const SUBLANG_SPANISH_MODERN As Integer = &H3
+    Public Const SUBLANG_SPANISH_GUATEMALA As Integer = &H4
+    Public Const SUBLANG_SPANISH_COSTA_RICA As Integer = &H5
+    Public Const SUBLANG_SPANISH_PANAMA As Integer = &H6
+    Public Const SUBLANG_SPANISH_DOMINICAN_REPUBLIC As Integer = &H7
+    Public Const SUBLANG_SPANISH_VENEZUELA As Integer = &H8
+    Public Const SUBLANG_SPANISH_COLOMBIA As Integer = &H9
+    Public Const SUBLANG_SPANISH_PERU As Integer = &HA
+    Public Const SUBLANG_SPANISH_ARGENTINA As Integer = &HB
+    Public Const SUBLANG_SPANISH_ECUADOR As Integer = &HC
+    Public Const SUBLANG_SPANISH_CHILE As Integer = &HD
+    Public Const SUBLANG_SPANISH_URUGUAY As Integer = &HE
+    Public Const SUBLANG_SPANISH_PARAGUAY As Integer = &HF
+    Public Const SUBLANG_SPANISH_BOLIVIA As Integer = &H10
+    Public Const SUBLANG_SPANISH_EL_SALVADOR As Integer = &H11
+    Public Const SUBLANG_SPANISH_HONDURAS As Integer = &H12
+    Public Const SUBLANG_SPANISH_NICARAGUA As Integer = &H13
+    Public Const SUBLANG_SPANISH_PUERTO_RICO As Integer = &H14
+    Public Const SUBLANG_SPANISH_US As Integer = &H15
+    Public Const SUBLANG_SWAHILI_KENYA As Integer = &H1
+    Public Const SUBLANG_SWEDISH As Integer = &H1
+    Public Const SUBLANG_SWEDISH_FINLAND As Integer = &H2
+    Public Const SUBLANG_SYRIAC_SYRIA As Integer = &H1
+    Public Const SUBLANG_TAJIK_TAJIKISTAN As Integer = &H1
+    Public Const SUBLANG_TAMAZIGHT_ALGERIA_LATIN As Integer = &H2
+    Public Const SUBLANG_TAMIL_INDIA As Integer = &H1
+    Public Const SUBLANG_TATAR_RUSSIA As Integer = &H1
+    Public Const SUBLANG_TELUGU_INDIA As Integer = &H1
+    Public Const SUBLANG_THAI_THAILAND As Integer = &H1
+    Public Const SUBLANG_TIBETAN_PRC As Integer = &H1
+    Public Const SUBLANG_TIGRIGNA_ERITREA As Integer = &H2
+    Public Const SUBLANG_TSWANA_SOUTH_AFRICA As Integer = &H1
+    Public Const SUBLANG_TURKISH_TURKEY As Integer = &H1
+    Public Const SUBLANG_TURKMEN_TURKMENISTAN As Integer = &H1
+    Public Const SUBLANG_UIGHUR_PRC As Integer = &H1
+    Public Const SUBLANG_UKRAINIAN_UKRAINE As Integer = &H1
+    Public Const SUBLANG_UPPER_SORBIAN_GERMANY As Integer = &H1
+    Public Const SUBLANG_URDU_PAKISTAN As Integer = &H1
+    Public Const SUBLANG_URDU_INDIA As Integer = &H2
+    Public Const SUBLANG_UZBEK_LATIN As Integer = &H1
+    Public Const SUBLANG_UZBEK_CYRILLIC As Integer = &H2
+    Public Const SUBLANG_VIETNAMESE_VIETNAM As Integer = &H1
+    Public Const SUBLANG_WELSH_UNITED_KINGDOM As Integer = &H1
+    Public Const SUBLANG_WOLOF_SENEGAL As Integer = &H1
+    Public Const SUBLANG_XHOSA_SOUTH_AFRICA As Integer = &H1
+    Public Const SUBLANG_YAKUT_RUSSIA As Integer = &H1
+    Public Const SUBLANG_YI_PRC As Integer = &H1
+    Public Const SUBLANG_YORUBA_NIGERIA As Integer = &H1
+    Public Const SUBLANG_ZULU_SOUTH_AFRICA As Integer = &H1
+
+    ''' <summary>
+    ''' Zero in both the primary and the sublanguage part.
+    ''' </summary>
+    Public Const LANG_SUBLANG_NEUTRAL As Integer = &H0
+
+    ''' <summary>
+    ''' These names fill neoSpeechVoiceIdNames in this declaration order, which labels the engine
+    ''' load results.
+    ''' </summary>
+    Public Const NEOSPEECH_KATE_ENG_NAMESTR As String = "Kate"
+    Public Const NEOSPEECH_PAUL_ENG_NAMESTR As String = "Paul"
+    Public Const NEOSPEECH_MIYU_JPN_NAMESTR As String = "Miyu"
+    Public Const NEOSPEECH_SHOW_JPN_NAMESTR As String = "Show"
+    Public Const NEOSPEECH_MISAKI_JPN_NAMESTR As String = "Misaki"
+    Public Const NEOSPEECH_LILY_CHI_NAMESTR As String = "Lily"
+    Public Const NEOSPEECH_WANG_CHI_NAMESTR As String = "Wang"
+    Public Const NEOSPEECH_JUNWOO_KOR_NAMESTR As String = "Junwoo"
+    Public Const NEOSPEECH_SUJIN_KOR_NAMESTR As String = "Sujin"
+    Public Const NEOSPEECH_YUMI_KOR_NAMESTR As String = "Yumi"
+    Public Const NEOSPEECH_GYURI_KOR_NAMESTR As String = "Gyuri"
+    Public Const NEOSPEECH_DAYOUNG_KOR_NAMESTR As String = "Dayoung"
+
+    ''' <summary>
+    ''' Members take 0 upward in declaration order, so inserting or reordering one shifts the value
+    ''' of every member after it.
+    ''' </summary>
+    Public Enum NeoSpeechVoiceTextAudioFormat
+        VT_FILE_API_FMT_S16PCM
+        VT_FILE_API_FMT_ALAW
+        VT_FILE_API_FMT_MULAW
+        VT_FILE_API_FMT_DADPCM
+        VT_FILE_API_FMT_S16PCM_WAVE
+        VT_FILE_API_FMT_U08PCM_WAVE
+        VT_FILE_API_FMT_IMA_WAVE
+        VT_FILE_API_FMT_ALAW_WAVE
+        VT_FILE_API_FMT_MULAW_WAVE
+        VT_FILE_API_FMT_MULAW_AU
+    End Enum
+
+    ''' <summary>
+    ''' Members take ordinal values from SUCCESS = 0 upward. The form casts the DLL's Integer
+    ''' results and its own seeded failure value straight to this enum, so member order is the
+    ''' numeric contract with the DLL.
+    ''' </summary>
+    Public Enum InitDFTTSEngineReturnValue
+        INIT_DFTTS_ENGINE_SUCCESS
+        INIT_DFTTS_ENGINE_ERROR_DB_PATH_DIFFERENT
+        INIT_DFTTS_ENGINE_ERROR_CHANNEL_MEM_FAIL
+        INIT_DFTTS_ENGINE_ERROR_DB_MORPHEME_ANALYSIS_FAIL
+        INIT_DFTTS_ENGINE_ERROR_DB_BREAK_INDEX_FAIL
+        INIT_DFTTS_ENGINE_ERROR_DB_TEXT_PREP_FAIL
+        INIT_DFTTS_ENGINE_ERROR_DB_ACOU_MODEL_FAIL
+        INIT_DFTTS_ENGINE_ERROR_DB_UNIT_SEL_FAIL
+        INIT_DFTTS_ENGINE_ERROR_DB_PROS_MODEL_FAIL
+        INIT_DFTTS_ENGINE_ERROR_DB_SPEECH_DB_FAIL
+        INIT_DFTTS_ENGINE_ERROR_DB_PITCH_LOC_INFO_FAIL
+        INIT_DFTTS_ENGINE_ERROR_FAILED
+        INIT_DFTTS_ENGINE_ERROR_INVALIDARG
+        INIT_DFTTS_ENGINE_ERROR_OUTOFMEMORY
+        INIT_DFTTS_ENGINE_ERROR_NOTIMPL
+        INIT_DFTTS_ENGINE_ERROR_ABORT
+        INIT_DFTTS_ENGINE_ERROR_UNKNOWN
+        INIT_DFTTS_ENGINE_ERROR_BADHANDLE
+        INIT_DFTTS_ENGINE_ERROR_EXCEPTION
+        INIT_DFTTS_ENGINE_ERROR_EMPTY
+        INIT_DFTTS_ENGINE_ERROR_FULL
+        INIT_DFTTS_ENGINE_ERROR_INVALIDSTATE
+        INIT_DFTTS_ENGINE_ERROR_BADVERSION
+        INIT_DFTTS_ENGINE_ERROR_INSUFFICIENT_BUFFER
+        INIT_DFTTS_ENGINE_ERROR_UNSUPPORTED
+        INIT_DFTTS_ENGINE_ERROR_NOLICENSE
+        INIT_DFTTS_ENGINE_ERROR_CREATECHILDPROCESS_FAILED
+        INIT_DFTTS_ENGINE_ERROR_NOENVIRONMENTPATH
+        INIT_DFTTS_ENGINE_ERROR_TIMEOUT
+        INIT_DFTTS_ENGINE_ERROR_OUTOFRESOURCES
+        INIT_DFTTS_ENGINE_ERROR_NOVOICES
+        INIT_DFTTS_ENGINE_ERROR_CREATEFAIL
+        INIT_DFTTS_ENGINE_ERROR_CONNECTFAIL
+        INIT_DFTTS_ENGINE_ERROR_BINDFAIL
+        INIT_DFTTS_ENGINE_ERROR_LISTENFAIL
+        INIT_DFTTS_ENGINE_ERROR_CONNECTIONCLOSED
+        INIT_DFTTS_ENGINE_ERROR_ACCEPTFAIL
+        INIT_DFTTS_ENGINE_ERROR_SOCKETTIMEOUT
+        INIT_DFTTS_ENGINE_ERROR_SOCKETERROR
+        INIT_DFTTS_ENGINE_ERROR_NOMORESERVERS
+        INIT_DFTTS_ENGINE_ERROR_SOCKET_EWOULDBLOCK
+        INIT_DFTTS_ENGINE_ERROR_SOCKET_EINPROGRESS
+        INIT_DFTTS_ENGINE_ERROR_SOCKET_EALREADY
+        INIT_DFTTS_ENGINE_ERROR_SOCKET_ENOTSOCK
+        INIT_DFTTS_ENGINE_ERROR_SOCKET_EDESTADDRREQ
+        INIT_DFTTS_ENGINE_ERROR_SOCKET_EMSGSIZE
+        INIT_DFTTS_ENGINE_ERROR_SOCKET_EPROTOTYPE
+        INIT_DFTTS_ENGINE_ERROR_SOCKET_ENOPROTOOPT
+        INIT_DFTTS_ENGINE_ERROR_SOCKET_EPROTONOSUPPORT
+        INIT_DFTTS_ENGINE_ERROR_SOCKET_ESOCKTNOSUPPORT
+        INIT_DFTTS_ENGINE_ERROR_SOCKET_EOPNOTSUPP
+        INIT_DFTTS_ENGINE_ERROR_SOCKET_EPFNOSUPPORT
+        INIT_DFTTS_ENGINE_ERROR_SOCKET_EAFNOSUPPORT
+        INIT_DFTTS_ENGINE_ERROR_SOCKET_EADDRINUSE
+        INIT_DFTTS_ENGINE_ERROR_SOCKET_EADDRNOTAVAIL
+        INIT_DFTTS_ENGINE_ERROR_SOCKET_ENETDOWN
+        INIT_DFTTS_ENGINE_ERROR_SOCKET_ENETUNREACH
+        INIT_DFTTS_ENGINE_ERROR_SOCKET_ENETRESET
+        INIT_DFTTS_ENGINE_ERROR_SOCKET_ECONNABORTED
+        INIT_DFTTS_ENGINE_ERROR_SOCKET_ECONNRESET
+        INIT_DFTTS_ENGINE_ERROR_SOCKET_ENOBUFS
+        INIT_DFTTS_ENGINE_ERROR_SOCKET_EISCONN
+        INIT_DFTTS_ENGINE_ERROR_SOCKET_ENOTCONN
+        INIT_DFTTS_ENGINE_ERROR_SOCKET_ESHUTDOWN
+        INIT_DFTTS_ENGINE_ERROR_SOCKET_ETOOMANYREFS
+        INIT_DFTTS_ENGINE_ERROR_SOCKET_ECONNREFUSED
+        INIT_DFTTS_ENGINE_ERROR_SOCKET_ELOOP
+        INIT_DFTTS_ENGINE_ERROR_SOCKET_ENAMETOOLONG
+        INIT_DFTTS_ENGINE_ERROR_SOCKET_EHOSTDOWN
+        INIT_DFTTS_ENGINE_ERROR_SOCKET_EHOSTUNREACH
+        INIT_DFTTS_ENGINE_ERROR_SOCKET_ENOTEMPTY
+        INIT_DFTTS_ENGINE_ERROR_SOCKET_EPROCLIM
+        INIT_DFTTS_ENGINE_ERROR_THREADSTARTED
+        INIT_DFTTS_ENGINE_ERROR_THREADNOTSTARTED
+        INIT_DFTTS_ENGINE_ERROR_THREADCOULDNOTCREATE
+        INIT_DFTTS_ENGINE_ERROR_BADNVFILE
+        INIT_DFTTS_ENGINE_ERROR_NOAUDIODRIVER
+        INIT_DFTTS_ENGINE_ERROR_DICTNOTFOUND
+        INIT_DFTTS_ENGINE_ERROR_OTHER
+    End Enum
+
+    ''' <summary>
+    ''' SUCCESS is 0 and NO_MORE_ITEMS is 1; the voice loop in Form1_Load continues only on 0.
+    ''' </summary>
+    Public Enum DFTTSVoiceInfoReturnValue
+        GET_DFTTS_VI_SUCCESS
+        GET_DFTTS_VI_NO_MORE_ITEMS
+        GET_DFTTS_VI_ERROR_BUFFER_TOO_SMALL
+        GET_DFTTS_VI_ERROR_OTHER
+    End Enum
+
+    ' For return values of UninitDFTTSEngine
+    Public Enum UninitDFTTSEngineReturnValue
+        UNINIT_DFTTS_ENGINE_SUCCESS
+        UNINIT_DFTTS_ENGINE_FAIL
+    End Enum
+
+    ''' <summary>
+    ''' Ordinals start at SUCCESS = 0; member order must match the DLL's numbering.
+    ''' </summary>
+    Public Enum DFTTSSpeakReturnValue
+        DFTTS_SPEAK_SUCCESS
+        DFTTS_SPEAK_ERROR_CHANNEL_MEM_FAIL
+        DFTTS_SPEAK_ERROR_TEXT_NULL
+        DFTTS_SPEAK_ERROR_TEXT_ZERO_LEN
+        DFTTS_SPEAK_ERROR_DB_NOT_LOADED
+        DFTTS_SPEAK_ERROR_SET_SOUND_CARD_FAIL
+        DFTTS_SPEAK_ERROR_UNIMPLEMENTED
+        DFTTS_SPEAK_ERROR_INTERNAL
+        DFTTS_SPEAK_ERROR_INVALID_PARAM
+        DFTTS_SPEAK_ERROR_INVALID_POINTER
+        DFTTS_SPEAK_ERROR_UNKNOWN_ENCODING
+        DFTTS_SPEAK_ERROR_OBJECT_NOT_FOUND
+        DFTTS_SPEAK_ERROR_INTERRUPTED
+        DFTTS_SPEAK_ERROR_INVALID_VOICE
+        DFTTS_SPEAK_ERROR_WRONG_EVENT
+        DFTTS_SPEAK_ERROR_ENGINE_INUSE
+        DFTTS_SPEAK_ERROR_NETWORK_ERROR
+        DFTTS_SPEAK_ERROR_INVALID_KEY
+        DFTTS_SPEAK_ERROR_QUEUE_FULL
+        DFTTS_SPEAK_ERROR_TOKEN_TIMEOUT
+        DFTTS_SPEAK_ERROR_FAILED
+        DFTTS_SPEAK_ERROR_INVALIDARG
+        DFTTS_SPEAK_ERROR_OUTOFMEMORY
+        DFTTS_SPEAK_ERROR_NOTIMPL
+        DFTTS_SPEAK_ERROR_ABORT
+        DFTTS_SPEAK_ERROR_UNKNOWN
+        DFTTS_SPEAK_ERROR_BADHANDLE
+        DFTTS_SPEAK_ERROR_EXCEPTION
+        DFTTS_SPEAK_ERROR_EMPTY
+        DFTTS_SPEAK_ERROR_FULL
+        DFTTS_SPEAK_ERROR_INVALIDSTATE
+        DFTTS_SPEAK_ERROR_BADVERSION
+        DFTTS_SPEAK_ERROR_INSUFFICIENT_BUFFER
+        DFTTS_SPEAK_ERROR_UNSUPPORTED
+        DFTTS_SPEAK_ERROR_NOLICENSE
+        DFTTS_SPEAK_ERROR_CREATECHILDPROCESS_FAILED
+        DFTTS_SPEAK_ERROR_NOENVIRONMENTPATH
+        DFTTS_SPEAK_ERROR_TIMEOUT
+        DFTTS_SPEAK_ERROR_OUTOFRESOURCES
+        DFTTS_SPEAK_ERROR_NOVOICES
+        DFTTS_SPEAK_ERROR_CREATEFAIL
+        DFTTS_SPEAK_ERROR_CONNECTFAIL
+        DFTTS_SPEAK_ERROR_BINDFAIL
+        DFTTS_SPEAK_ERROR_LISTENFAIL
+        DFTTS_SPEAK_ERROR_CONNECTIONCLOSED
+        DFTTS_SPEAK_ERROR_ACCEPTFAIL
+        DFTTS_SPEAK_ERROR_SOCKETTIMEOUT
+        DFTTS_SPEAK_ERROR_SOCKETERROR
+        DFTTS_SPEAK_ERROR_NOMORESERVERS
+        DFTTS_SPEAK_ERROR_SOCKET_EWOULDBLOCK
+        DFTTS_SPEAK_ERROR_SOCKET_EINPROGRESS
+        DFTTS_SPEAK_ERROR_SOCKET_EALREADY
+        DFTTS_SPEAK_ERROR_SOCKET_ENOTSOCK
+        DFTTS_SPEAK_ERROR_SOCKET_EDESTADDRREQ
+        DFTTS_SPEAK_ERROR_SOCKET_EMSGSIZE
+        DFTTS_SPEAK_ERROR_SOCKET_EPROTOTYPE
+        DFTTS_SPEAK_ERROR_SOCKET_ENOPROTOOPT
+        DFTTS_SPEAK_ERROR_SOCKET_EPROTONOSUPPORT
+        DFTTS_SPEAK_ERROR_SOCKET_ESOCKTNOSUPPORT
+        DFTTS_SPEAK_ERROR_SOCKET_EOPNOTSUPP
+        DFTTS_SPEAK_ERROR_SOCKET_EPFNOSUPPORT
+        DFTTS_SPEAK_ERROR_SOCKET_EAFNOSUPPORT
+        DFTTS_SPEAK_ERROR_SOCKET_EADDRINUSE
+        DFTTS_SPEAK_ERROR_SOCKET_EADDRNOTAVAIL
+        DFTTS_SPEAK_ERROR_SOCKET_ENETDOWN
+        DFTTS_SPEAK_ERROR_SOCKET_ENETUNREACH
+        DFTTS_SPEAK_ERROR_SOCKET_ENETRESET
+        DFTTS_SPEAK_ERROR_SOCKET_ECONNABORTED
+        DFTTS_SPEAK_ERROR_SOCKET_ECONNRESET
+        DFTTS_SPEAK_ERROR_SOCKET_ENOBUFS
+        DFTTS_SPEAK_ERROR_SOCKET_EISCONN
+        DFTTS_SPEAK_ERROR_SOCKET_ENOTCONN
+        DFTTS_SPEAK_ERROR_SOCKET_ESHUTDOWN
+        DFTTS_SPEAK_ERROR_SOCKET_ETOOMANYREFS
+        DFTTS_SPEAK_ERROR_SOCKET_ECONNREFUSED
+        DFTTS_SPEAK_ERROR_SOCKET_ELOOP
+        DFTTS_SPEAK_ERROR_SOCKET_ENAMETOOLONG
+        DFTTS_SPEAK_ERROR_SOCKET_EHOSTDOWN
+        DFTTS_SPEAK_ERROR_SOCKET_EHOSTUNREACH
+        DFTTS_SPEAK_ERROR_SOCKET_ENOTEMPTY
+        DFTTS_SPEAK_ERROR_SOCKET_EPROCLIM
+        DFTTS_SPEAK_ERROR_THREADSTARTED
+        DFTTS_SPEAK_ERROR_THREADNOTSTARTED
+        DFTTS_SPEAK_ERROR_THREADCOULDNOTCREATE
+        DFTTS_SPEAK_ERROR_BADNVFILE
+        DFTTS_SPEAK_ERROR_NOAUDIODRIVER
+        DFTTS_SPEAK_ERROR_DICTNOTFOUND
+        DFTTS_SPEAK_ERROR_ALREADYPLAYING
+        DFTTS_SPEAK_ERROR_AUDIOFORMATNOTSUPPORTED
+        DFTTS_SPEAK_ERROR_XML_INVALID
+        DFTTS_SPEAK_ERROR_WL_INVALID
+        DFTTS_SPEAK_ERROR_INVALIDPHONESET
+        DFTTS_SPEAK_ERROR_INVALIDPHONEME
+        DFTTS_SPEAK_ERROR_MSGQ_CREATEFAILED
+        DFTTS_SPEAK_ERROR_MSGQ_ALREADYEXISTS
+        DFTTS_SPEAK_ERROR_MSGQ_NOTFOUND
+        DFTTS_SPEAK_ERROR_MSGQ_INVALIDOP
+        DFTTS_SPEAK_ERROR_MSGQ_NOTOPEN
+        DFTTS_SPEAK_ERROR_MSGQ_LOCKFAILED
+        DFTTS_SPEAK_ERROR_MSGQ_ABANDONED
+        DFTTS_SPEAK_ERROR_MSGQ_OPENFAILED
+        DFTTS_SPEAK_ERROR_OTHER
+    End Enum
+
+    ''' <summary>
+    ''' Ordinals start at SUCCESS = 0; member order must match the DLL's numbering.
+    ''' </summary>
+    Public Enum DFTTSExportReturnValue
+        DFTTS_EXPORT_SUCCESS
+        DFTTS_EXPORT_ERROR_FORMAT_NOT_SUPPORTED
+        DFTTS_EXPORT_ERROR_CHANNEL_MEM_FAIL
+        DFTTS_EXPORT_ERROR_TEXT_NULL
+        DFTTS_EXPORT_ERROR_TEXT_ZERO_LEN
+        DFTTS_EXPORT_ERROR_DB_NOT_LOADED
+        DFTTS_EXPORT_ERROR_GEN_FILE_FAIL
+        DFTTS_EXPORT_ERROR_BUFFER_NULL
+        DFTTS_EXPORT_ERROR_THREAD_IN_USE
+        DFTTS_EXPORT_ERROR_UNIMPLEMENTED
+        DFTTS_EXPORT_ERROR_INTERNAL
+        DFTTS_EXPORT_ERROR_INVALID_PARAM
+        DFTTS_EXPORT_ERROR_INVALID_POINTER
+        DFTTS_EXPORT_ERROR_OBJECT_NOT_FOUND
+        DFTTS_EXPORT_ERROR_UNKNOWN_ENCODING
+        DFTTS_EXPORT_ERROR_INTERRUPTED
+        DFTTS_EXPORT_ERROR_INVALID_VOICE
+        DFTTS_EXPORT_ERROR_WRONG_EVENT
+        DFTTS_EXPORT_ERROR_ENGINE_INUSE
+        DFTTS_EXPORT_ERROR_NETWORK_ERROR
+        DFTTS_EXPORT_ERROR_INVALID_KEY
+        DFTTS_EXPORT_ERROR_QUEUE_FULL
+        DFTTS_EXPORT_ERROR_TOKEN_TIMEOUT
+        DFTTS_EXPORT_ERROR_FAILED
+        DFTTS_EXPORT_ERROR_INVALIDARG
+        DFTTS_EXPORT_ERROR_OUTOFMEMORY
+        DFTTS_EXPORT_ERROR_NOTIMPL
+        DFTTS_EXPORT_ERROR_ABORT
+        DFTTS_EXPORT_ERROR_UNKNOWN
+        DFTTS_EXPORT_ERROR_BADHANDLE
+        DFTTS_EXPORT_ERROR_EXCEPTION
+        DFTTS_EXPORT_ERROR_EMPTY
+        DFTTS_EXPORT_ERROR_FULL
+        DFTTS_EXPORT_ERROR_INVALIDSTATE
+        DFTTS_EXPORT_ERROR_BADVERSION
+        DFTTS_EXPORT_ERROR_INSUFFICIENT_BUFFER
+        DFTTS_EXPORT_ERROR_UNSUPPORTED
+        DFTTS_EXPORT_ERROR_NOLICENSE
+        DFTTS_EXPORT_ERROR_CREATECHILDPROCESS_FAILED
+        DFTTS_EXPORT_ERROR_NOENVIRONMENTPATH
+        DFTTS_EXPORT_ERROR_TIMEOUT
+        DFTTS_EXPORT_ERROR_OUTOFRESOURCES
+        DFTTS_EXPORT_ERROR_NOVOICES
+        DFTTS_EXPORT_ERROR_CREATEFAIL
+        DFTTS_EXPORT_ERROR_CONNECTFAIL
+        DFTTS_EXPORT_ERROR_BINDFAIL
+        DFTTS_EXPORT_ERROR_LISTENFAIL
+        DFTTS_EXPORT_ERROR_CONNECTIONCLOSED
+        DFTTS_EXPORT_ERROR_ACCEPTFAIL
+        DFTTS_EXPORT_ERROR_SOCKETTIMEOUT
+        DFTTS_EXPORT_ERROR_SOCKETERROR
+        DFTTS_EXPORT_ERROR_NOMORESERVERS
+        DFTTS_EXPORT_ERROR_SOCKET_EWOULDBLOCK
+        DFTTS_EXPORT_ERROR_SOCKET_EINPROGRESS
+        DFTTS_EXPORT_ERROR_SOCKET_EALREADY
+        DFTTS_EXPORT_ERROR_SOCKET_ENOTSOCK
+        DFTTS_EXPORT_ERROR_SOCKET_EDESTADDRREQ
+        DFTTS_EXPORT_ERROR_SOCKET_EMSGSIZE
+        DFTTS_EXPORT_ERROR_SOCKET_EPROTOTYPE
+        DFTTS_EXPORT_ERROR_SOCKET_ENOPROTOOPT
+        DFTTS_EXPORT_ERROR_SOCKET_EPROTONOSUPPORT
+        DFTTS_EXPORT_ERROR_SOCKET_ESOCKTNOSUPPORT
+        DFTTS_EXPORT_ERROR_SOCKET_EOPNOTSUPP
+        DFTTS_EXPORT_ERROR_SOCKET_EPFNOSUPPORT
+        DFTTS_EXPORT_ERROR_SOCKET_EAFNOSUPPORT
+        DFTTS_EXPORT_ERROR_SOCKET_EADDRINUSE
+        DFTTS_EXPORT_ERROR_SOCKET_EADDRNOTAVAIL
+        DFTTS_EXPORT_ERROR_SOCKET_ENETDOWN
+        DFTTS_EXPORT_ERROR_SOCKET_ENETUNREACH
+        DFTTS_EXPORT_ERROR_SOCKET_ENETRESET
+        DFTTS_EXPORT_ERROR_SOCKET_ECONNABORTED
+        DFTTS_EXPORT_ERROR_SOCKET_ECONNRESET
+        DFTTS_EXPORT_ERROR_SOCKET_ENOBUFS
+        DFTTS_EXPORT_ERROR_SOCKET_EISCONN
+        DFTTS_EXPORT_ERROR_SOCKET_ENOTCONN
+        DFTTS_EXPORT_ERROR_SOCKET_ESHUTDOWN
+        DFTTS_EXPORT_ERROR_SOCKET_ETOOMANYREFS
+        DFTTS_EXPORT_ERROR_SOCKET_ECONNREFUSED
+        DFTTS_EXPORT_ERROR_SOCKET_ELOOP
+        DFTTS_EXPORT_ERROR_SOCKET_ENAMETOOLONG
+        DFTTS_EXPORT_ERROR_SOCKET_EHOSTDOWN
+        DFTTS_EXPORT_ERROR_SOCKET_EHOSTUNREACH
+        DFTTS_EXPORT_ERROR_SOCKET_ENOTEMPTY
+        DFTTS_EXPORT_ERROR_SOCKET_EPROCLIM
+        DFTTS_EXPORT_ERROR_THREADSTARTED
+        DFTTS_EXPORT_ERROR_THREADNOTSTARTED
+        DFTTS_EXPORT_ERROR_THREADCOULDNOTCREATE
+        DFTTS_EXPORT_ERROR_BADNVFILE
+        DFTTS_EXPORT_ERROR_NOAUDIODRIVER
+        DFTTS_EXPORT_ERROR_DICTNOTFOUND
+        DFTTS_EXPORT_ERROR_ALREADYPLAYING
+        DFTTS_EXPORT_ERROR_AUDIOFORMATNOTSUPPORTED
+        DFTTS_EXPORT_ERROR_XML_INVALID
+        DFTTS_EXPORT_ERROR_WL_INVALID
+        DFTTS_EXPORT_ERROR_INVALIDPHONESET
+        DFTTS_EXPORT_ERROR_INVALIDPHONEME
+        DFTTS_EXPORT_ERROR_MSGQ_CREATEFAILED
+        DFTTS_EXPORT_ERROR_MSGQ_ALREADYEXISTS
+        DFTTS_EXPORT_ERROR_MSGQ_NOTFOUND
+        DFTTS_EXPORT_ERROR_MSGQ_INVALIDOP
+        DFTTS_EXPORT_ERROR_MSGQ_NOTOPEN
+        DFTTS_EXPORT_ERROR_MSGQ_LOCKFAILED
+        DFTTS_EXPORT_ERROR_MSGQ_ABANDONED
+        DFTTS_EXPORT_ERROR_MSGQ_OPENFAILED
+        DFTTS_EXPORT_ERROR_OTHER
+    End Enum
+
+    ''' <summary>
+    ''' Ordinals start at SUCCESS = 0; member order must match the DLL's numbering.
+    ''' </summary>
+    Public Enum DFTTSPauseReturnValue
+        DFTTS_PAUSE_SUCCESS
+        DFTTS_PAUSE_ERROR_UNIMPLEMENTED
+        DFTTS_PAUSE_ERROR_INTERNAL
+        DFTTS_PAUSE_ERROR_INVALID_PARAM
+        DFTTS_PAUSE_ERROR_INVALID_POINTER
+        DFTTS_PAUSE_ERROR_OBJECT_NOT_FOUND
+        DFTTS_PAUSE_ERROR_UNKNOWN_ENCODING
+        DFTTS_PAUSE_ERROR_INTERRUPTED
+        DFTTS_PAUSE_ERROR_INVALID_VOICE
+        DFTTS_PAUSE_ERROR_WRONG_EVENT
+        DFTTS_PAUSE_ERROR_ENGINE_INUSE
+        DFTTS_PAUSE_ERROR_NETWORK_ERROR
+        DFTTS_PAUSE_ERROR_INVALID_KEY
+        DFTTS_PAUSE_ERROR_QUEUE_FULL
+        DFTTS_PAUSE_ERROR_TOKEN_TIMEOUT
+        DFTTS_PAUSE_ERROR_OTHER
+    End Enum
+
+    ''' <summary>
+    ''' Ordinals start at SUCCESS = 0; member order must match the DLL's numbering.
+    ''' </summary>
+    Public Enum DFTTSResumeReturnValue
+        DFTTS_RESUME_SUCCESS
+        DFTTS_RESUME_ERROR_UNIMPLEMENTED
+        DFTTS_RESUME_ERROR_INTERNAL
+        DFTTS_RESUME_ERROR_INVALID_PARAM
+        DFTTS_RESUME_ERROR_INVALID_POINTER
+        DFTTS_RESUME_ERROR_OBJECT_NOT_FOUND
+        DFTTS_RESUME_ERROR_UNKNOWN_ENCODING
+        DFTTS_RESUME_ERROR_INTERRUPTED
+        DFTTS_RESUME_ERROR_INVALID_VOICE
+        DFTTS_RESUME_ERROR_WRONG_EVENT
+        DFTTS_RESUME_ERROR_ENGINE_INUSE
+        DFTTS_RESUME_ERROR_NETWORK_ERROR
+        DFTTS_RESUME_ERROR_INVALID_KEY
+        DFTTS_RESUME_ERROR_QUEUE_FULL
+        DFTTS_RESUME_ERROR_TOKEN_TIMEOUT
+        DFTTS_RESUME_ERROR_FAILED
+        DFTTS_RESUME_ERROR_INVALIDARG
+        DFTTS_RESUME_ERROR_OUTOFMEMORY
+        DFTTS_RESUME_ERROR_NOTIMPL
+        DFTTS_RESUME_ERROR_ABORT
+        DFTTS_RESUME_ERROR_UNKNOWN
+        DFTTS_RESUME_ERROR_BADHANDLE
+        DFTTS_RESUME_ERROR_EXCEPTION
+        DFTTS_RESUME_ERROR_EMPTY
+        DFTTS_RESUME_ERROR_FULL
+        DFTTS_RESUME_ERROR_INVALIDSTATE
+        DFTTS_RESUME_ERROR_BADVERSION
+        DFTTS_RESUME_ERROR_INSUFFICIENT_BUFFER
+        DFTTS_RESUME_ERROR_UNSUPPORTED
+        DFTTS_RESUME_ERROR_NOLICENSE
+        DFTTS_RESUME_ERROR_CREATECHILDPROCESS_FAILED
+        DFTTS_RESUME_ERROR_NOENVIRONMENTPATH
+        DFTTS_RESUME_ERROR_TIMEOUT
+        DFTTS_RESUME_ERROR_OUTOFRESOURCES
+        DFTTS_RESUME_ERROR_NOVOICES
+        DFTTS_RESUME_ERROR_CREATEFAIL
+        DFTTS_RESUME_ERROR_CONNECTFAIL
+        DFTTS_RESUME_ERROR_BINDFAIL
+        DFTTS_RESUME_ERROR_LISTENFAIL
+        DFTTS_RESUME_ERROR_CONNECTIONCLOSED
+        DFTTS_RESUME_ERROR_ACCEPTFAIL
+        DFTTS_RESUME_ERROR_SOCKETTIMEOUT
+        DFTTS_RESUME_ERROR_SOCKETERROR
+        DFTTS_RESUME_ERROR_NOMORESERVERS
+        DFTTS_RESUME_ERROR_SOCKET_EWOULDBLOCK
+        DFTTS_RESUME_ERROR_SOCKET_EINPROGRESS
+        DFTTS_RESUME_ERROR_SOCKET_EALREADY
+        DFTTS_RESUME_ERROR_SOCKET_ENOTSOCK
+        DFTTS_RESUME_ERROR_SOCKET_EDESTADDRREQ
+        DFTTS_RESUME_ERROR_SOCKET_EMSGSIZE
+        DFTTS_RESUME_ERROR_SOCKET_EPROTOTYPE
+        DFTTS_RESUME_ERROR_SOCKET_ENOPROTOOPT
+        DFTTS_RESUME_ERROR_SOCKET_EPROTONOSUPPORT
+        DFTTS_RESUME_ERROR_SOCKET_ESOCKTNOSUPPORT
+        DFTTS_RESUME_ERROR_SOCKET_EOPNOTSUPP
+        DFTTS_RESUME_ERROR_SOCKET_EPFNOSUPPORT
+        DFTTS_RESUME_ERROR_SOCKET_EAFNOSUPPORT
+        DFTTS_RESUME_ERROR_SOCKET_EADDRINUSE
+        DFTTS_RESUME_ERROR_SOCKET_EADDRNOTAVAIL
+        DFTTS_RESUME_ERROR_SOCKET_ENETDOWN
+        DFTTS_RESUME_ERROR_SOCKET_ENETUNREACH
+        DFTTS_RESUME_ERROR_SOCKET_ENETRESET
+        DFTTS_RESUME_ERROR_SOCKET_ECONNABORTED
+        DFTTS_RESUME_ERROR_SOCKET_ECONNRESET
+        DFTTS_RESUME_ERROR_SOCKET_ENOBUFS
+        DFTTS_RESUME_ERROR_SOCKET_EISCONN
+        DFTTS_RESUME_ERROR_SOCKET_ENOTCONN
+        DFTTS_RESUME_ERROR_SOCKET_ESHUTDOWN
+        DFTTS_RESUME_ERROR_SOCKET_ETOOMANYREFS
+        DFTTS_RESUME_ERROR_SOCKET_ECONNREFUSED
+        DFTTS_RESUME_ERROR_SOCKET_ELOOP
+        DFTTS_RESUME_ERROR_SOCKET_ENAMETOOLONG
+        DFTTS_RESUME_ERROR_SOCKET_EHOSTDOWN
+        DFTTS_RESUME_ERROR_SOCKET_EHOSTUNREACH
+        DFTTS_RESUME_ERROR_SOCKET_ENOTEMPTY
+        DFTTS_RESUME_ERROR_SOCKET_EPROCLIM
+        DFTTS_RESUME_ERROR_THREADSTARTED
+        DFTTS_RESUME_ERROR_THREADNOTSTARTED
+        DFTTS_RESUME_ERROR_THREADCOULDNOTCREATE
+        DFTTS_RESUME_ERROR_BADNVFILE
+        DFTTS_RESUME_ERROR_NOAUDIODRIVER
+        DFTTS_RESUME_ERROR_DICTNOTFOUND
+        DFTTS_RESUME_ERROR_ALREADYPLAYING
+        DFTTS_RESUME_ERROR_AUDIOFORMATNOTSUPPORTED
+        DFTTS_RESUME_ERROR_XML_INVALID
+        DFTTS_RESUME_ERROR_WL_INVALID
+        DFTTS_RESUME_ERROR_INVALIDPHONESET
+        DFTTS_RESUME_ERROR_INVALIDPHONEME
+        DFTTS_RESUME_ERROR_MSGQ_CREATEFAILED
+        DFTTS_RESUME_ERROR_MSGQ_ALREADYEXISTS
+        DFTTS_RESUME_ERROR_MSGQ_NOTFOUND
+        DFTTS_RESUME_ERROR_MSGQ_INVALIDOP
+        DFTTS_RESUME_ERROR_MSGQ_NOTOPEN
+        DFTTS_RESUME_ERROR_MSGQ_LOCKFAILED
+        DFTTS_RESUME_ERROR_MSGQ_ABANDONED
+        DFTTS_RESUME_ERROR_MSGQ_OPENFAILED
+        DFTTS_RESUME_ERROR_NOTHING_TO_RESUME
+        DFTTS_RESUME_ERROR_OTHER
+    End Enum
+
+    ''' <summary>
+    ''' Ordinals start at SUCCESS = 0; member order must match the DLL's numbering.
+    ''' </summary>
+    Public Enum DFTTSStopReturnValue
+        DFTTS_STOP_SUCCESS
+        DFTTS_STOP_ERROR_INVALID_POINTER
+        DFTTS_STOP_ERROR_INVALID_ARG
+        DFTTS_STOP_ERROR_OUT_OF_MEMORY
+        DFTTS_STOP_ERROR_INVALID_FLAGS
+        DFTTS_STOP_ERROR_ENGINE_INUSE
+        DFTTS_STOP_ERROR_OTHER
+    End Enum
+
+    ''' <summary>
+    ''' Ordinals start at SUCCESS = 0; member order must match the DLL's numbering.
+    ''' </summary>
+    Public Enum LoadDFTTSUserDictReturnValue
+        LOAD_USER_DICT_SUCCESS
+        LOAD_USER_DICT_ERROR_DICTIDX_NOT_VALID
+        LOAD_USER_DICT_ERROR_DICT_ALREADY_LOADED
+        LOAD_USER_DICT_ERROR_DICT_WORD_ALREADY_LOADED
+        LOAD_USER_DICT_ERROR_NO_DICT_FILE_OR_ENTRY
+        LOAD_USER_DICT_ERROR_INVALID_DICT_FILE
+        LOAD_USER_DICT_ERROR_INVALID_VOICE
+        LOAD_USER_DICT_ERROR_INVALID_ARG
+        LOAD_USER_DICT_ERROR_INVALID_PHONEME_SET
+        LOAD_USER_DICT_ERROR_INVALID_PHONEME
+        LOAD_USER_DICT_ERROR_INVALID_PARTOFSP
+        LOAD_USER_DICT_ERROR_DENIED
+        LOAD_USER_DICT_ERROR_OUTOFMEMORY
+        LOAD_USER_DICT_ERROR_INTERNAL
+        LOAD_USER_DICT_ERROR_OTHER
+    End Enum
+
+    ''' <summary>
+    ''' Ordinals start at SUCCESS = 0; member order must match the DLL's numbering.
+    ''' </summary>
+    Public Enum UnloadDFTTSUserDictReturnValue
+        UNLOAD_USER_DICT_SUCCESS
+        UNLOAD_USER_DICT_ERROR_DICTIDX_NOT_VALID
+        UNLOAD_USER_DICT_ERROR_DICT_UNLOADED
+        UNLOAD_USER_DICT_ERROR_NO_DICT_FILE_OR_ENTRY
+        UNLOAD_USER_DICT_ERROR_INVALID_PARTOFSP
+        UNLOAD_USER_DICT_ERROR_INVALID_PHONEME_SET
+        UNLOAD_USER_DICT_ERROR_INTERNAL
+        UNLOAD_USER_DICT_ERROR_OTHER
+    End Enum
+
+    ''' <summary>
+    ''' PLAIN is 0 and XML is 1.
+    ''' </summary>
+    Public Enum DFTTSTextType
+        DFTTS_TEXT_TYPE_PLAIN
+        DFTTS_TEXT_TYPE_XML
+    End Enum
+
+    ''' <summary>
+    ''' Values are explicit. NOENGINE and ALLENGINES are negative so they never equal a real engine
+    ''' number, and the load arrays are seeded with NOENGINE.
+    ''' </summary>
+    Public Enum DFTTSVoiceEngineType
+        NOENGINE = -4
+        ALLENGINES = -3
+        NEOSPEECHVOICETEXT = 0 ' NeoSpeech VoiceText TTS engine
+        CEPSTRAL = 1 ' Cepstral TTS engine (not implemented)
+        ATTNV = 2 ' AT&T TTS US English voices only engine
+        MSSAPI = 3 ' Microsoft SAPI
+        MACOSXSPMAN = 4 ' Mac OS Speech Manager
+    End Enum
+
+    ''' <summary>
+    ''' IDs repeat across languages (Kate, Miyu and Lily are all 0), so an ID picks a voice only
+    ''' together with its language. Because of the duplicates, ToString on a shared value may return
+    ''' any of the names that carry it.
+    ''' </summary>
+    Public Enum NeoSpeechVoiceID
+        ' id for NeoSpeech Kate voice 
+        NEOSPEECH_KATE_ENG = 0
+        ' id for NeoSpeech Paul voice 
+        NEOSPEECH_PAUL_ENG = 1
+        ' id for NeoSpeech Miyu voice 
+        NEOSPEECH_MIYU_JPN = 0
+        ' id for NeoSpeech Show voice 
+        NEOSPEECH_SHOW_JPN = 1
+        ' id for NeoSpeech Misaki voice 
+        NEOSPEECH_MISAKI_JPN = 2
+        ' id for NeoSpeech Lily voice 
+        NEOSPEECH_LILY_CHI = 0
+        ' id for NeoSpeech Wang voice 
+        NEOSPEECH_WANG_CHI = 1
+        ' id for NeoSpeech Junwoo voice 
+        NEOSPEECH_JUNWOO_KOR = 3
+        ' id for NeoSpeech Sujin voice 
+        NEOSPEECH_SUJIN_KOR = 8
+        ' id for NeoSpeech Yumi voice 
+        NEOSPEECH_YUMI_KOR = 10
+        ' id for NeoSpeech Gyuri voice 
+        NEOSPEECH_GYURI_KOR = 11
+        ' id for NeoSpeech Dayoung voice 
+        NEOSPEECH_DAYOUNG_KOR = 12
+    End Enum
+
+    ''' <summary>
+    ''' Several members share a value (default pitch, speed and volume are all 100, as is
+    ''' DF_TTS_CEPSTRAL_MIN_PITCH), so ToString cannot tell them apart. Each range applies to one
+    ''' engine type: a pitch of 100 lies inside DF_TTS_NEOSPEECH 50–200 but outside
+    ''' DF_TTS_MSSAPI_MAX_VOLUME's scale of 0–100 for volume comparisons. The ATTNV pitch minimum
+    ''' and maximum are both 0, leaving a single allowed value.
+    ''' </summary>
+    Public Enum DFTTSPredefinedSpeechParams
+        ' predefined default pitch value
+        DF_TTS_DEFAULT_PITCH = 100
+        ' predefined default speed value
+        DF_TTS_DEFAULT_SPEED = 100
+        ' predefined default volume value
+        DF_TTS_DEFAULT_VOLUME = 100
+        ' predefined default pause value
+        DF_TTS_DEFAULT_PAUSE = 670
+
+        ' predefined minimum pitch for NeoSpeech voices
+        DF_TTS_NEOSPEECH_MIN_PITCH = 50
+        ' predefined maximum pitch for NeoSpeech voices
+        DF_TTS_NEOSPEECH_MAX_PITCH = 200
+        ' predefined minimum speed for NeoSpeech voices
+        DF_TTS_NEOSPEECH_MIN_SPEED = 50
+        ' predefined maximum speed for NeoSpeech voices
+        DF_TTS_NEOSPEECH_MAX_SPEED = 400
+        ' predefined minimum volume for NeoSpeech voices
+        DF_TTS_NEOSPEECH_MIN_VOLUME = 0
+        ' predefined maximum volume for NeoSpeech voices
+        DF_TTS_NEOSPEECH_MAX_VOLUME = 500
+        ' predefined minimum pause for NeoSpeech voices
+        DF_TTS_NEOSPEECH_MIN_PAUSE = 0
+        ' predefined maximum pause for NeoSpeech voices
+        DF_TTS_NEOSPEECH_MAX_PAUSE = 20000
+
+        ' predefined minimum pitch for Cepstral voices
+        DF_TTS_CEPSTRAL_MIN_PITCH = 100
+        ' predefined maximum pitch for Cepstral voices
+        DF_TTS_CEPSTRAL_MAX_PITCH = 500
+        ' predefined minimum speed for Cepstral voices
+        DF_TTS_CEPSTRAL_MIN_SPEED = 0
+        ' predefined maximum speed for Cepstral voices
+        DF_TTS_CEPSTRAL_MAX_SPEED = 400
+        ' predefined minimum volume for Cepstral voices
+        DF_TTS_CEPSTRAL_MIN_VOLUME = 0
+        ' predefined maximum volume for Cepstral voices
+        DF_TTS_CEPSTRAL_MAX_VOLUME = 500
+
+        ' predefined minimum speed for AT&T TTS voices
+        DF_TTS_ATTNV_MIN_SPEED = 13
+        ' predefined maximum speed for AT&T TTS voices
+        DF_TTS_ATTNV_MAX_SPEED = 800
+        ' predefined minimum volume for AT&T TTS voices
+        DF_TTS_ATTNV_MIN_VOLUME = 0
+        ' predefined maximum volume for AT&T TTS voices
+        DF_TTS_ATTNV_MAX_VOLUME = 500
+        ' predefined "minimum pitch" for AT&T TTS voices
+        DF_TTS_ATTNV_MIN_PITCH = 0
+        ' predefined "maximum pitch" for AT&T TTS voices
+        DF_TTS_ATTNV_MAX_PITCH = 0
+
+        ' predefined minimum pitch for Microsoft SAPI voices
+        DF_TTS_MSSAPI_MIN_PITCH = 30
+        ' predefined maximum pitch for Microsoft SAPI voices
+        DF_TTS_MSSAPI_MAX_PITCH = 350
+        ' predefined minimum speed for Microsoft SAPI voices
+        DF_TTS_MSSAPI_MIN_SPEED = 30
+        ' predefined maximum speed for Microsoft SAPI voices
+        DF_TTS_MSSAPI_MAX_SPEED = 350
+        ' predefined minimum volume for Microsoft SAPI voices
+        DF_TTS_MSSAPI_MIN_VOLUME = 0
+        ' predefined maximum volume for Microsoft SAPI voices
+        DF_TTS_MSSAPI_MAX_VOLUME = 100
+
+        ' predefined minimum pitch for Mac OS voices
+        DF_TTS_MACOSXSPMAN_MIN_PITCH = 1
+        ' predefined maximum pitch for Mac OS voices
+        DF_TTS_MACOSXSPMAN_MAX_PITCH = 1000
+        ' predefined minimum speed for Mac OS voices
+        DF_TTS_MACOSXSPMAN_MIN_SPEED = 1
+        ' predefined maximum speed for Mac OS voices
+        DF_TTS_MACOSXSPMAN_MAX_SPEED = 1000
+        ' predefined minimum volume for Mac OS voices
+        DF_TTS_MACOSXSPMAN_MIN_VOLUME = 100
+        ' predefined maximum volume for Mac OS voices
+        DF_TTS_MACOSXSPMAN_MAX_VOLUME = 500
+    End Enum
+
+    ''' <summary>
+    ''' WM_USER starts the range of private window messages, so both SDK messages (0x3447 and
+    ''' 0x3448) sit there clear of system messages. They must equal the values the DLL sends, or
+    ''' WndProc never sees them.
+    ''' </summary>
+    Public Const WM_USER As Integer = &H400
+
+    ' windows message for Speak callback
+    Public Const WIN_SPEAK_MSG As Integer = WM_USER + &H3047 '13383
+    ' windows message for Export callback
+    Public Const WIN_EXPORT_MSG As Integer = WM_USER + &H3048 '13384
+
+    ''' <summary>
+    ''' Holds one GetDFTTSVoice result. vet and lang are all that Pause, Resume and Stop take, while
+    ''' Speak and Export also need the name and voice ID.
+    ''' </summary>
+    Private Class cVoiceData
+        Public vet As Integer
+        Public lang As Integer
+        Public sVoiceName As String
+        Public iVoiceId As Integer
+
+        ''' <summary>
+        ''' The combo box shows items through ToString, so this name is the list text.
+        ''' </summary>
+        Public Overrides Function ToString() As String
+            Return sVoiceName
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' Set once in Form1_Load and passed to InitDFTTSEngineEx3 and DFTTSSpeak as the callback
+    ''' window.
+    ''' </summary>
+    Private hWnd As IntPtr
+
+    ''' <summary>
+    ''' Pause state is tracked only here, not queried from the SDK.
+    ''' </summary>
+    Private bIsPaused As Boolean = False
+
+    ''' <summary>
+    ''' One encoder is shared for all voice names and decodes ASCII only.
+    ''' </summary>
+    Private ascii As New ASCIIEncoding()
+
+    ''' <summary>
+    ''' Relative path used by button3_Click for every export, so each export targets the same file
+    ''' name.
+    ''' </summary>
+    Private sExportFileName As String = "test.wav"
+
+#Region "DFTTS SDK IMPORTS"
+
+    ''' <summary>
+    ''' The voice name comes back in a caller-supplied byte buffer, and its length through
+    ''' piVoiceNameLenOut.
+    ''' </summary>
+    <DllImport("dftts.dll", CharSet:=CharSet.Auto)> _
+    Public Shared Function GetDFTTSVoice(ByVal iVoiceInfoIdIn As Integer, ByRef pvetOut As Integer, ByVal szVoiceNameOut As Byte(), ByRef piVoiceNameLenOut As Integer, ByRef piVoiceIDOut As Integer, ByRef plangOut As Integer) As Integer
+    End Function
+
+    ''' <summary>
+    ''' Every string parameter is marshalled as LPStr, which overrides CharSet.Auto, so paths reach
+    ''' the DLL as ANSI in the system code page. The two Integer arrays are blittable and get
+    ''' pinned, so the DLL writes straight into the managed arrays.
+    ''' </summary>
+    <DllImport("dftts.dll", CharSet:=CharSet.Auto)> _
+    Public Shared Sub InitDFTTSEngineEx3(ByVal hwndWinOwner As IntPtr, <MarshalAs(UnmanagedType.LPStr)> ByVal szNeoSpeechDBFolderPathKate As String, <MarshalAs(UnmanagedType.LPStr)> ByVal zNeoSpeechDBFolderPathPaul As String, <MarshalAs(UnmanagedType.LPStr)> ByVal szNeoSpeechDBFolderPathMiyu As String, <MarshalAs(UnmanagedType.LPStr)> ByVal szNeoSpeechDBFolderPathShow As String, <MarshalAs(UnmanagedType.LPStr)> ByVal szNeoSpeechDBFolderPathMisaki As String, <MarshalAs(UnmanagedType.LPStr)> ByVal szNeoSpeechDBFolderPathLily As String, <MarshalAs(UnmanagedType.LPStr)> ByVal szNeoSpeechDBFolderPathWang As String, <MarshalAs(UnmanagedType.LPStr)> ByVal szNeoSpeechDBFolderPathJunwoo As String, <MarshalAs(UnmanagedType.LPStr)> ByVal szNeoSpeechDBFolderPathSujin As String, <MarshalAs(UnmanagedType.LPStr)> ByVal szNeoSpeechDBFolderPathYumi As String, <MarshalAs(UnmanagedType.LPStr)> ByVal szNeoSpeechDBFolderPathGyuri As String, <MarshalAs(UnmanagedType.LPStr)> ByVal szNeoSpeechDBFolderPathDayoung As String, <MarshalAs(UnmanagedType.LPStr)> ByVal szNeoSpeechLicFilePathKate As String, <MarshalAs(UnmanagedType.LPStr)> ByVal szNeoSpeechLicFilePathPaul As String, <MarshalAs(UnmanagedType.LPStr)> ByVal szNeoSpeechLicFilePathMiyu As String, <MarshalAs(UnmanagedType.LPStr)> ByVal szNeoSpeechLicFilePathShow As String, <MarshalAs(UnmanagedType.LPStr)> ByVal szNeoSpeechLicFilePathMisaki As String, <MarshalAs(UnmanagedType.LPStr)> ByVal szNeoSpeechLicFilePathLily As String, <MarshalAs(UnmanagedType.LPStr)> ByVal szNeoSpeechLicFilePathWang As String, <MarshalAs(UnmanagedType.LPStr)> ByVal szNeoSpeechLicFilePathJunwoo As String, <MarshalAs(UnmanagedType.LPStr)> ByVal szNeoSpeechLicFilePathSujin As String, <MarshalAs(UnmanagedType.LPStr)> ByVal szNeoSpeechLicFilePathYumi As String, <MarshalAs(UnmanagedType.LPStr)> ByVal szNeoSpeechLicFilePathGyuri As String, <MarshalAs(UnmanagedType.LPStr)> ByVal szNeoSpeechLicFilePathDayoung As String, ByVal psiLoadedEngines As Integer(), ByVal psiLoadedEnginesReturnValues As Integer())
+    End Sub
+
+    <DllImport("dftts.dll", CharSet:=CharSet.Auto)> _
+    Public Shared Function UninitDFTTSEngine() As Integer
+    End Function
+
+    <DllImport("dftts.dll", CharSet:=CharSet.Auto)> _
+    Public Shared Function MakeLanguage(ByVal mainlang As Integer, ByVal sublang As Integer) As Integer
+    End Function
+
+    <DllImport("dftts.dll", CharSet:=CharSet.Auto)> _
+    Public Shared Function GetMainLanguage(ByVal lang As Integer) As Integer
+    End Function
+
+    <DllImport("dftts.dll", CharSet:=CharSet.Auto)> _
+    Public Shared Function GetSubLanguage(ByVal lang As Integer) As Integer
+    End Function
+
+    <DllImport("dftts.dll", CharSet:=CharSet.Auto)> _
+    Public Shared Function LoadDFTTSUserDict(ByVal iDictIndex As Integer, <MarshalAs(UnmanagedType.LPStr)> ByVal szDictName As String, <MarshalAs(UnmanagedType.LPStr)> ByVal szDictFileName As String, ByVal vet As Integer, ByVal lang As Integer, <MarshalAs(UnmanagedType.LPStr)> ByVal szVoiceName As String, <MarshalAs(UnmanagedType.LPStr)> ByVal szDictContents As String) As Integer
+    End Function
+
+    <DllImport("dftts.dll", CharSet:=CharSet.Auto)> _
+    Public Shared Function UnloadDFTTSUserDict(ByVal iDictIndex As Integer, <MarshalAs(UnmanagedType.LPStr)> ByVal szDictName As String, ByVal vet As Integer, ByVal lang As Integer) As Integer
+    End Function
+
+    ''' <summary>
+    ''' The text goes out as ANSI, so characters missing from the system code page are replaced
+    ''' during conversion and reach the engine altered.
+    ''' </summary>
+    <DllImport("dftts.dll", CharSet:=CharSet.Auto)> _
+    Public Shared Function DFTTSSpeak(ByVal hwndWinOwner As IntPtr, ByVal vet As Integer, <MarshalAs(UnmanagedType.LPStr)> ByVal szVoiceName As String, ByVal iVoiceID As Integer, ByVal lang As Integer, <MarshalAs(UnmanagedType.LPStr)> ByVal szText As String, ByVal iPitch As Integer, ByVal iSpeed As Integer, ByVal iVolume As Integer, ByVal iPause As Integer, ByVal iDictID As Integer, ByVal ttTextType As Integer, ByVal ofOutPutFormat As Integer) As Integer
+    End Function
+
+    <DllImport("dftts.dll", CharSet:=CharSet.Auto)> _
+    Public Shared Function DFTTSPause(ByVal vet As Integer, ByVal lang As Integer) As Integer
+    End Function
+
+    <DllImport("dftts.dll", CharSet:=CharSet.Auto)> _
+    Public Shared Function DFTTSResume(ByVal vet As Integer, ByVal lang As Integer) As Integer
+    End Function
+
+    <DllImport("dftts.dll", CharSet:=CharSet.Auto)> _
+    Public Shared Function DFTTSStop(ByVal vet As Integer, ByVal lang As Integer) As Integer
+    End Function
+
+    <DllImport("dftts.dll", CharSet:=CharSet.Auto)> _
+    Public Shared Function DFTTSExportToFileEx(ByVal vet As Integer, <MarshalAs(UnmanagedType.LPStr)> ByVal szVoiceName As String, ByVal iVoiceID As Integer, ByVal lang As Integer, <MarshalAs(UnmanagedType.LPStr)> ByVal szText As String, ByVal iPitch As Integer, ByVal iSpeed As Integer, ByVal iVolume As Integer, ByVal iPause As Integer, ByVal iDictID As Integer, ByVal ttTextType As Integer, <MarshalAs(UnmanagedType.LPStr)> ByVal szFilePath As String, ByVal ffFileFormat As Integer, <MarshalAs(UnmanagedType.LPStr)> ByVal szAudioEncoding As String, ByVal iAudioSamplingRate As Integer, ByVal iAudioChannels As Integer) As Integer
+    End Function
+
+    ''' <summary>
+    ''' iValue is a pinned Integer array, so values the DLL writes into it are visible to the
+    ''' caller.
+    ''' </summary>
+    <DllImport("dftts.dll", CharSet:=CharSet.Auto)> _
+    Public Shared Function GetDFTTSEngineInfo(ByVal vetVType As Integer, ByVal lang As Integer, ByVal ttspParam As Integer, ByVal iValue As Integer(), <MarshalAs(UnmanagedType.LPStr)> ByVal szNeoSpeechLicFilePath As String) As Integer
+    End Function
+
+#End Region
+
+    ''' <summary>
+    ''' Order: engines are initialized first, then voices are enumerated, then the first voice is
+    ''' selected.
+    ''' </summary>
+    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        ' Reading Handle forces the window handle into existence. This stored copy is what the DLL
+        ' receives for callback messages, and it goes stale if the form ever recreates its handle.
+        hWnd = Me.Handle ' Use hWnd for any windows message callbacks
+
+        ' Initialize NeoSpeech TTS engine
+        Dim piTTSEngineLoadResultValues(NUM_ENGINE_INITIALIZATIONS - 1) As Integer
+        ' Every slot starts as NOENGINE with a failure result. That way any slot the DLL leaves
+        ' untouched reads as not loaded, instead of as engine 0 (NEOSPEECHVOICETEXT) with result 0
+        ' (SUCCESS), which zero-filled arrays would give.
+        Dim piVoiceEnginesToLoad(NUM_ENGINE_INITIALIZATIONS - 1) As Integer
+        Dim i As Integer = 0
+        For i = 0 To NUM_ENGINE_INITIALIZATIONS - 1
+            piVoiceEnginesToLoad(i) = DFTTSVoiceEngineType.NOENGINE
+            piTTSEngineLoadResultValues(i) = InitDFTTSEngineReturnValue.INIT_DFTTS_ENGINE_ERROR_OTHER
+        Next
+        ' Only the Paul slots carry install paths: the DB folder is the third argument and the
+        ' license file the fifteenth. Every other voice slot gets the same "C:\***" text. The two
+        ' Integer arrays come back filled by the DLL.
+        InitDFTTSEngineEx3(hWnd, "C:\***", "C:\Program Files\VW\VT\Paul\M16", "C:\***", "C:\***", "C:\***", "C:\***", "C:\***", "C:\***", "C:\***", "C:\***", "C:\***", "C:\***", "C:\***", "C:\Program Files\VW\VT\Paul\M16\data-common\verify\verification.txt", "C:\***", "C:\***", "C:\***", "C:\***", "C:\***", "C:\***", "C:\***", "C:\***", "C:\***", "C:\***", piVoiceEnginesToLoad, piTTSEngineLoadResultValues)
+
+        ' Print the NeoSpeech TTS initialization results
+        Dim sEngine As String = ""
+        ' The names follow the same Kate-to-Dayoung order as the voice path parameters of
+        ' InitDFTTSEngineEx3.
+        Dim neoSpeechVoiceIdNames(NEOSPEECH_NUM_VOICES - 1) As String
+        neoSpeechVoiceIdNames(0) = NEOSPEECH_KATE_ENG_NAMESTR
+        neoSpeechVoiceIdNames(1) = NEOSPEECH_PAUL_ENG_NAMESTR
+        neoSpeechVoiceIdNames(2) = NEOSPEECH_MIYU_JPN_NAMESTR
+        neoSpeechVoiceIdNames(3) = NEOSPEECH_SHOW_JPN_NAMESTR
+        neoSpeechVoiceIdNames(4) = NEOSPEECH_MISAKI_JPN_NAMESTR
+        neoSpeechVoiceIdNames(5) = NEOSPEECH_LILY_CHI_NAMESTR
+        neoSpeechVoiceIdNames(6) = NEOSPEECH_WANG_CHI_NAMESTR
+        neoSpeechVoiceIdNames(7) = NEOSPEECH_JUNWOO_KOR_NAMESTR
+        neoSpeechVoiceIdNames(8) = NEOSPEECH_SUJIN_KOR_NAMESTR
+        neoSpeechVoiceIdNames(9) = NEOSPEECH_YUMI_KOR_NAMESTR
+        neoSpeechVoiceIdNames(10) = NEOSPEECH_GYURI_KOR_NAMESTR
+        neoSpeechVoiceIdNames(11) = NEOSPEECH_DAYOUNG_KOR_NAMESTR
+        Dim ttsEngineLoadResult As InitDFTTSEngineReturnValue
+        Dim iNeoSpeechVoice As Integer = 0
+        ' The loop walks all NUM_ENGINE_INITIALIZATIONS result slots, and the slot index doubles
+        ' as an index into neoSpeechVoiceIdNames, so slot n is labelled with the nth name in that
+        ' table.
+        For iNeoSpeechVoice = 0 To NUM_ENGINE_INITIALIZATIONS - 1
+            If piVoiceEnginesToLoad(iNeoSpeechVoice) = DFTTSVoiceEngineType.NEOSPEECHVOICETEXT Then
+                sEngine = "NEOPSEECHVOICETEXT Engine Load Result for voice " + neoSpeechVoiceIdNames(iNeoSpeechVoice) + ": "
+            ElseIf piVoiceEnginesToLoad(iNeoSpeechVoice) = DFTTSVoiceEngineType.CEPSTRAL Then
+                sEngine = "CEPSTRAL Engine Load Result: "
+            ElseIf piVoiceEnginesToLoad(iNeoSpeechVoice) = DFTTSVoiceEngineType.ATTNV Then
+                sEngine = "ATTNV (INTERNAL USE ONLY) Engine Load Result: "
+            ElseIf piVoiceEnginesToLoad(iNeoSpeechVoice) = DFTTSVoiceEngineType.MACOSXSPMAN Then
+                sEngine = "MACOSXSPMAN (MAC OS X ONLY) Engine Load Result: "
+            ElseIf piVoiceEnginesToLoad(iNeoSpeechVoice) = DFTTSVoiceEngineType.MSSAPI Then
+                sEngine = "MSSAPI (UNMAMAGED SDK USAGE ONLY) Engine Load Result: "
+            End If
+            ' Each result slot pairs with the engine slot at the same index.
+            ttsEngineLoadResult = piTTSEngineLoadResultValues(iNeoSpeechVoice)
+            ' CInt prints the numeric result, which is its ordinal in InitDFTTSEngineReturnValue.
+            ' Debug.Write is compiled only into builds that define DEBUG.
+            Debug.Write(sEngine & CInt(ttsEngineLoadResult) & vbCr & vbLf)
+        Next
+
+        ' query all available voices on the system
+        Dim sVoiceName As String = "*************************************************************"
+        ' VB array bounds are inclusive, so this buffer is one byte longer than the asterisk
+        ' string. The string only sets the buffer size, because names are read back by their
+        ' reported length.
+        Dim psVoiceName(sVoiceName.Length) As Byte
+        ' The bytes are copied from offset 0. For a string of n characters the buffer holds n + 1
+        ' bytes, and the last one keeps the array's initial 0.
+        ascii.GetBytes(sVoiceName.ToCharArray(), 0, sVoiceName.Length, psVoiceName, 0)
+        Dim piVoiceNameLen As Integer = 0
+        Dim pvetOut As Integer = 0
+        Dim plangOut As Integer = 0
+        Dim piVoiceIDOut As Integer = 0
+        Dim iVoiceInfoIdIn As Integer = 0
+        Dim returnValue As DFTTSVoiceInfoReturnValue = 0
+        Dim iVoicesAvailable As Integer = 0
+        ' The loop has no fixed bound; only the Else branch below ends it.
+        While (True)
+            ' The byte buffer and the ByRef outputs are reused on every pass, so each voice's
+            ' fields must be copied out before the next call overwrites them.
+            returnValue = GetDFTTSVoice(iVoiceInfoIdIn, pvetOut, psVoiceName, piVoiceNameLen, piVoiceIDOut, plangOut)
+
+            ' A voice is added only when the call succeeds and its engine type is not MSSAPI;
+            ' every other outcome, including NO_MORE_ITEMS and BUFFER_TOO_SMALL, leaves the loop.
+            If returnValue = DFTTSVoiceInfoReturnValue.GET_DFTTS_VI_SUCCESS And pvetOut <> DFTTSVoiceEngineType.MSSAPI Then
+                iVoicesAvailable += 1
+                ' Only the reported length is decoded, so leftover bytes after the name are
+                ' ignored. ASCIIEncoding turns any byte above 0x7F into '?', so a non-ASCII name
+                ' arrives altered.
+                Dim tempVoiceName As String = ascii.GetString(psVoiceName, 0, piVoiceNameLen)
+                Dim vd As cVoiceData = New cVoiceData()
+                vd.vet = pvetOut
+                vd.lang = plangOut
+                vd.sVoiceName = tempVoiceName
+                vd.iVoiceId = piVoiceIDOut
+                ' The item added is the voice data object, not just the name, so the handlers can
+                ' cast the selection back to cVoiceData.
+                ComboBox1.Items.Add(vd)
+            Else
+                Exit While
+            End If
+
+            ' Voice info indexes are requested in order from 0, one per pass.
+            iVoiceInfoIdIn += 1
+        End While
+
+        ' The button handlers index Items by SelectedIndex without a check. Preselecting the first
+        ' voice keeps that index at 0 or above whenever any voice exists; with no voices it stays
+        ' -1 and Items.Item throws ArgumentOutOfRangeException.
+        If ComboBox1.Items.Count > 0 Then
+            ComboBox1.SelectedIndex = 0
+        End If
+
+        ' Display any warning messages here
+        If (iVoicesAvailable = 0) Then
+            ' At this point iVoicesAvailable always equals ComboBox1.Items.Count, since both grow
+            ' together.
+            MessageBox.Show("No voices can be found on your system! Please download and install at least 1 voice!")
+        End If
+        Dim loadDictReturnValue As LoadDFTTSUserDictReturnValue
+        If Not (loadDictReturnValue = LoadDFTTSUserDictReturnValue.LOAD_USER_DICT_SUCCESS) Then MessageBox.Show("SDK Load Dictionary failed with error: " & CInt(loadDictReturnValue), "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
+
+    End Sub
+
+    ''' <summary>
+    ''' DFTTSStop is issued while the engines are still initialized, and UninitDFTTSEngine runs
+    ''' last. The stop result is not checked.
+    ''' </summary>
+    Private Sub Form1_Disposed(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Disposed
+        Dim iCurrentVoiceIndex As Integer = ComboBox1.SelectedIndex
+        ' With no voice selected (-1) nothing is stopped, but the engines are still uninitialized.
+        If iCurrentVoiceIndex >= 0 Then
+            Dim cvdChosenVoice As cVoiceData = CType(ComboBox1.Items.Item(iCurrentVoiceIndex), cVoiceData)
+            Dim returnValue As DFTTSStopReturnValue = DFTTSStop(cvdChosenVoice.vet, cvdChosenVoice.lang)
+        End If
+        UninitDFTTSEngine()
+    End Sub
+
+    Private Sub button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles button1.Click
+        Dim iCurrentVoiceIndex As Integer = ComboBox1.SelectedIndex
+        ' The cast holds because every item added in Form1_Load is a cVoiceData.
+        Dim cvdChosenVoice As cVoiceData = CType(ComboBox1.Items.Item(iCurrentVoiceIndex), cVoiceData)
+        ' Speak with default callback values of 1 and text type as XML
+        Dim returnValue As DFTTSSpeakReturnValue = DFTTSSpeak(hWnd, cvdChosenVoice.vet, cvdChosenVoice.sVoiceName, cvdChosenVoice.iVoiceId, cvdChosenVoice.lang, textBox1.Text, -1, -1, -1, -1, 1, DFTTSTextType.DFTTS_TEXT_TYPE_XML, -1) ' Speak with audio callback and -1 deafult (system) audio format
+        ' Enum ToString gives the member name, or the bare number when the DLL returns a value
+        ' outside the enum.
+        If Not (returnValue = DFTTSSpeakReturnValue.DFTTS_SPEAK_SUCCESS) Then
+            MessageBox.Show("SDK Speak error: " + returnValue.ToString(), "Error")
+        End If
+    End Sub
+
+    Private Sub button2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles button2.Click
+        Dim iCurrentVoiceIndex As Integer = ComboBox1.SelectedIndex
+        Dim cvdChosenVoice As cVoiceData = CType(ComboBox1.Items.Item(iCurrentVoiceIndex), cVoiceData)
+        ' One button both pauses and resumes. The flag starts False, so the first click pauses.
+        If (bIsPaused) Then
+            bIsPaused = False
+            Dim returnValue As DFTTSResumeReturnValue = DFTTSResume(cvdChosenVoice.vet, cvdChosenVoice.lang)
+            If Not (returnValue = DFTTSResumeReturnValue.DFTTS_RESUME_SUCCESS) Then
+                MessageBox.Show("SDK Resume error: " + returnValue.ToString(), "Error")
+            End If
+        ElseIf Not (bIsPaused) Then
+            bIsPaused = True
+            Dim returnValue As DFTTSPauseReturnValue = DFTTSPause(cvdChosenVoice.vet, cvdChosenVoice.lang)
+            If Not (returnValue = DFTTSPauseReturnValue.DFTTS_PAUSE_SUCCESS) Then
+                MessageBox.Show("SDK Pause error: " + returnValue.ToString(), "Error")
+            End If
+        End If
+    End Sub
+
+    Private Sub button4_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles button4.Click
+        Dim iCurrentVoiceIndex As Integer = ComboBox1.SelectedIndex
+        Dim cvdChosenVoice As cVoiceData = CType(ComboBox1.Items.Item(iCurrentVoiceIndex), cVoiceData)
+        ' Stop is addressed by engine type and language only, not by voice name or ID.
+        Dim returnValue As DFTTSStopReturnValue = DFTTSStop(cvdChosenVoice.vet, cvdChosenVoice.lang)
+        If Not (returnValue = DFTTSStopReturnValue.DFTTS_STOP_SUCCESS) Then
+            MessageBox.Show("SDK Stop error: " + returnValue.ToString(), "Error")
+        End If
+    End Sub
+
+    Private Sub button3_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles button3.Click
+        Dim iCurrentVoiceIndex As Integer = ComboBox1.SelectedIndex
+        Dim cvdChosenVoice As cVoiceData = CType(ComboBox1.Items.Item(iCurrentVoiceIndex), cVoiceData)
+        ' The relative file name resolves against the process working directory. The request is
+        ' for "pcm16" encoding at 16000 Hz on 2 channels, and no window handle is passed.
+        Dim returnValue As DFTTSExportReturnValue = DFTTSExportToFileEx(cvdChosenVoice.vet, cvdChosenVoice.sVoiceName, cvdChosenVoice.iVoiceId, cvdChosenVoice.lang, textBox1.Text, -1, -1, -1, -1, -1, DFTTSTextType.DFTTS_TEXT_TYPE_PLAIN, sExportFileName, 7, "pcm16", 16000, 2)
+        If Not (returnValue = DFTTSExportReturnValue.DFTTS_EXPORT_SUCCESS) Then
+            MessageBox.Show("SDK Export error: " + returnValue.ToString(), "Error")
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' The two SDK messages are consumed here without calling MyBase.WndProc; every other message
+    ''' goes to the base form.
+    ''' </summary>
+    Protected Overrides Sub WndProc(ByRef m As Message)
+        Select Case m.Msg
+            ' Process Audio callback message
+            Case WIN_SPEAK_MSG
+                Dim sb As New System.Text.StringBuilder
+                sb.Append("OnWord: Start Character: ")
+                ' WParam is an IntPtr, so Append writes its decimal value through ToString.
+                sb.Append(m.WParam)
+                sb.Append(", End Character: ")
+                ' CInt narrows LParam to 32 bits; in a 64-bit process IntPtr's explicit conversion
+                ' throws OverflowException when the value exceeds Int32.
+                sb.Append(CInt(m.LParam))
+                label1.Text = sb.ToString()
+            Case WIN_EXPORT_MSG
+                ' This is shown only when WIN_EXPORT_MSG arrives; the export call's own return
+                ' value is checked in button3_Click.
+                MessageBox.Show("Export succesful!", "Success")
+            Case Else
+                MyBase.WndProc(m)
+        End Select
+    End Sub
+
+End Class
