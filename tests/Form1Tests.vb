@@ -1,7 +1,8 @@
 ''' <summary>
 ''' Drives Form1 as the program does, through its own controls, with the engine stand-in from
 ''' stubs/ (LD_LIBRARY_PATH) and Paul's DB folder (DFTTS_DRIVE_C), as the README's test command
-''' sets them. Word messages come through the form's message loop, so waits pump it.
+''' sets them. Word messages come through the form's message loop, so waits pump it. The tests run
+''' in Mono's root application domain (xunit.runner.json), where the stand-in posts its messages.
 ''' </summary>
 Public Class Form1Tests
 
