@@ -1314,9 +1314,8 @@ Public Class Form1
             iVoiceInfoIdIn += 1
         End While
 
-        ' The button handlers index Items by SelectedIndex without a check. Preselecting the first
-        ' voice keeps that index at 0 or above whenever any voice exists; with no voices it stays
-        ' -1 and Items.Item throws ArgumentOutOfRangeException.
+        ' Preselecting the first voice keeps SelectedIndex at 0 or above whenever any voice exists;
+        ' with no voices it stays -1 and the button handlers return without calling the SDK.
         If ComboBox1.Items.Count > 0 Then
             ComboBox1.SelectedIndex = 0
         End If
@@ -1348,6 +1347,7 @@ Public Class Form1
 
     Private Sub button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles button1.Click
         Dim iCurrentVoiceIndex As Integer = ComboBox1.SelectedIndex
+        If iCurrentVoiceIndex < 0 Then Exit Sub
         ' The cast holds because every item added in Form1_Load is a cVoiceData.
         Dim cvdChosenVoice As cVoiceData = CType(ComboBox1.Items.Item(iCurrentVoiceIndex), cVoiceData)
         ' Speak with default callback values of 1 and text type as XML
@@ -1361,6 +1361,7 @@ Public Class Form1
 
     Private Sub button2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles button2.Click
         Dim iCurrentVoiceIndex As Integer = ComboBox1.SelectedIndex
+        If iCurrentVoiceIndex < 0 Then Exit Sub
         Dim cvdChosenVoice As cVoiceData = CType(ComboBox1.Items.Item(iCurrentVoiceIndex), cVoiceData)
         ' One button both pauses and resumes. The flag starts False, so the first click pauses.
         If (bIsPaused) Then
@@ -1370,8 +1371,8 @@ Public Class Form1
                 MessageBox.Show("SDK Resume error: " + returnValue.ToString(), "Error")
             End If
         ElseIf Not (bIsPaused) Then
-            bIsPaused = True
             Dim returnValue As DFTTSPauseReturnValue = DFTTSPause(cvdChosenVoice.vet, cvdChosenVoice.lang)
+            bIsPaused = (returnValue = DFTTSPauseReturnValue.DFTTS_PAUSE_SUCCESS)
             If Not (returnValue = DFTTSPauseReturnValue.DFTTS_PAUSE_SUCCESS) Then
                 MessageBox.Show("SDK Pause error: " + returnValue.ToString(), "Error")
             End If
@@ -1380,16 +1381,20 @@ Public Class Form1
 
     Private Sub button4_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles button4.Click
         Dim iCurrentVoiceIndex As Integer = ComboBox1.SelectedIndex
+        If iCurrentVoiceIndex < 0 Then Exit Sub
         Dim cvdChosenVoice As cVoiceData = CType(ComboBox1.Items.Item(iCurrentVoiceIndex), cVoiceData)
         ' Stop is addressed by engine type and language only, not by voice name or ID.
         Dim returnValue As DFTTSStopReturnValue = DFTTSStop(cvdChosenVoice.vet, cvdChosenVoice.lang)
         If Not (returnValue = DFTTSStopReturnValue.DFTTS_STOP_SUCCESS) Then
             MessageBox.Show("SDK Stop error: " + returnValue.ToString(), "Error")
+        Else
+            bIsPaused = False
         End If
     End Sub
 
     Private Sub button3_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles button3.Click
         Dim iCurrentVoiceIndex As Integer = ComboBox1.SelectedIndex
+        If iCurrentVoiceIndex < 0 Then Exit Sub
         Dim cvdChosenVoice As cVoiceData = CType(ComboBox1.Items.Item(iCurrentVoiceIndex), cVoiceData)
         ' The relative file name resolves against the process working directory. The request is
         ' for "pcm16" encoding at 16000 Hz on 2 channels, and no window handle is passed.

@@ -27,6 +27,9 @@ Public Class Form1Tests
         Try
             Using app As New Shown()
                 Assert.Empty(CType(app.Form.Controls("ComboBox1"), ComboBox).Items)
+                For Each button As String In {"button1", "button2", "button4", "button3"}
+                    app.Click(button)
+                Next
                 Assert.StartsWith(": No voices can be found", Assert.Single(app.Boxes))
             End Using
         Finally
@@ -67,13 +70,13 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
-    Public Sub ResumeAfterStopGivesTheResumeError()
+    Public Sub PauseAfterStopGivesThePauseError()
         Using app As New Shown(Words)
             app.Click("button1")
             app.Click("button2")
             app.Click("button4")
             app.Click("button2")
-            Assert.Equal("Error: SDK Resume error: DFTTS_RESUME_ERROR_NOTHING_TO_RESUME", Assert.Single(app.Boxes))
+            Assert.Equal("Error: SDK Pause error: DFTTS_PAUSE_ERROR_OBJECT_NOT_FOUND", Assert.Single(app.Boxes))
         End Using
     End Sub
 
