@@ -1372,9 +1372,10 @@ Public Class Form1
             End If
         ElseIf Not (bIsPaused) Then
             Dim returnValue As DFTTSPauseReturnValue = DFTTSPause(cvdChosenVoice.vet, cvdChosenVoice.lang)
-            bIsPaused = (returnValue = DFTTSPauseReturnValue.DFTTS_PAUSE_SUCCESS)
             If Not (returnValue = DFTTSPauseReturnValue.DFTTS_PAUSE_SUCCESS) Then
                 MessageBox.Show("SDK Pause error: " + returnValue.ToString(), "Error")
+            Else
+                bIsPaused = True
             End If
         End If
     End Sub
