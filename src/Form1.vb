@@ -1244,7 +1244,6 @@ Public Class Form1
         neoSpeechVoiceIdNames(9) = NEOSPEECH_YUMI_KOR_NAMESTR
         neoSpeechVoiceIdNames(10) = NEOSPEECH_GYURI_KOR_NAMESTR
         neoSpeechVoiceIdNames(11) = NEOSPEECH_DAYOUNG_KOR_NAMESTR
-        Dim ttsEngineLoadResult As InitDFTTSEngineReturnValue
         Dim iNeoSpeechVoice As Integer = 0
         ' The loop walks all NUM_ENGINE_INITIALIZATIONS result slots, and the slot index doubles
         ' as an index into neoSpeechVoiceIdNames, so slot n is labelled with the nth name in that
@@ -1262,10 +1261,9 @@ Public Class Form1
                 sEngine = "MSSAPI (UNMAMAGED SDK USAGE ONLY) Engine Load Result: "
             End If
             ' Each result slot pairs with the engine slot at the same index.
-            ttsEngineLoadResult = piTTSEngineLoadResultValues(iNeoSpeechVoice)
-            ' CInt prints the numeric result, which is its ordinal in InitDFTTSEngineReturnValue.
+            ' The result prints as its number, which is its ordinal in InitDFTTSEngineReturnValue.
             ' Debug.Write is compiled only into builds that define DEBUG.
-            Debug.Write(sEngine & CInt(ttsEngineLoadResult) & vbCr & vbLf)
+            Debug.Write(sEngine & piTTSEngineLoadResultValues(iNeoSpeechVoice) & vbCr & vbLf)
         Next
 
         ' query all available voices on the system
@@ -1294,14 +1292,13 @@ Public Class Form1
             ' every other outcome, including NO_MORE_ITEMS and BUFFER_TOO_SMALL, leaves the loop.
             If returnValue = DFTTSVoiceInfoReturnValue.GET_DFTTS_VI_SUCCESS And pvetOut <> DFTTSVoiceEngineType.MSSAPI Then
                 iVoicesAvailable += 1
-                ' Only the reported length is decoded, so leftover bytes after the name are
-                ' ignored. ASCIIEncoding turns any byte above 0x7F into '?', so a non-ASCII name
-                ' arrives altered.
-                Dim tempVoiceName As String = ascii.GetString(psVoiceName, 0, piVoiceNameLen)
                 Dim vd As cVoiceData = New cVoiceData()
                 vd.vet = pvetOut
                 vd.lang = plangOut
-                vd.sVoiceName = tempVoiceName
+                ' Only the reported length is decoded, so leftover bytes after the name are
+                ' ignored. ASCIIEncoding turns any byte above 0x7F into '?', so a non-ASCII name
+                ' arrives altered.
+                vd.sVoiceName = ascii.GetString(psVoiceName, 0, piVoiceNameLen)
                 vd.iVoiceId = piVoiceIDOut
                 ' The item added is the voice data object, not just the name, so the handlers can
                 ' cast the selection back to cVoiceData.
@@ -1340,7 +1337,7 @@ Public Class Form1
         ' With no voice selected (-1) nothing is stopped, but the engines are still uninitialized.
         If iCurrentVoiceIndex >= 0 Then
             Dim cvdChosenVoice As cVoiceData = CType(ComboBox1.Items.Item(iCurrentVoiceIndex), cVoiceData)
-            Dim returnValue As DFTTSStopReturnValue = DFTTSStop(cvdChosenVoice.vet, cvdChosenVoice.lang)
+            DFTTSStop(cvdChosenVoice.vet, cvdChosenVoice.lang)
         End If
         UninitDFTTSEngine()
     End Sub
